@@ -172,7 +172,7 @@ namespace JMR
 			}
 			else // use the default SolvetraServer-account
 			{
-				IniFile iniFile = new IniFile(PathNornedexRoot + @"prog\jms.ini");
+				JMR_Code.IniFile iniFile = new JMR_Code.IniFile(PathNornedexRoot + @"prog\jms.ini");
 				// The default account's password is the SerialNr value in jms.ini, so the account
 				// password changes with that value.
 				Password = iniFile.IniReadValue("NornedexSettings", "SerialNr");

@@ -411,7 +411,7 @@ namespace JMT
             }
 
             // Take the serial number in jms.ini as password....
-            IniFile MyIni = new IniFile(PathNornedexRoot + @"prog\jms.ini");
+            JMT_Code.IniFile MyIni = new JMT_Code.IniFile(PathNornedexRoot + @"prog\jms.ini");
             Password = MyIni.IniReadValue("NornedexSettings", "SerialNr");
             UserName = "SolvetraServer";
 

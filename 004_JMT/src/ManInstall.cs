@@ -11,7 +11,7 @@ using System.Threading;
 using System.Windows.Forms;
 using IWshRuntimeLibrary;
 using Microsoft.Win32;
-using JMT_Code;
+using static JMT.JMT_Code;
 using File = System.IO.File;
 
 namespace JMT

@@ -274,12 +274,15 @@ Friend Class SearchForm
                         If CheckBox8.CheckState = System.Windows.Forms.CheckState.Checked Then
                             strMoji_Moto = Split(strBuff, """")
                             If CheckBox3.CheckState = CheckState.Checked Then
-                                If Regex.IsMatch(strMoji_Moto(1), ComboBox1.Text) Or Regex.IsMatch(strMoji_Moto(1), ComboBox2.Text) Then
+                                If Regex.IsMatch(strMoji_Moto(1), ComboBox1.Text) Then
                                     Data_get()
                                 End If
+                                If Regex.IsMatch(strMoji_Moto(1), ComboBox2.Text) Then
+                                    Data_get_2()
+                                End If
                             Else
-                                If Not Regex.IsMatch(strMoji_Moto(1), ComboBox1.Text) Then
-                                    Data_get()
+                                If Regex.IsMatch(strMoji_Moto(1), ComboBox1.Text) Then
+                                    out_data()
                                 End If
                             End If
                         End If
