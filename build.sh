@@ -12,7 +12,7 @@ done
 
 dotnet build Backend.slnx -c Release || exit 1
 
-export MONO_IOMAP=all
+export MONO_IOMAP=all MONO_MANAGED_WATCHER=1
 export LD_LIBRARY_PATH="$top/stubs/win32${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 passed=0; failed=0

@@ -716,8 +716,8 @@ namespace JMR
         private static string ResolveProgFile(string fn)
         {
             string baseDir = Path.GetFullPath(PathProg);
-            if (!baseDir.EndsWith("\\"))
-                baseDir += "\\";
+            if (!baseDir.EndsWith(Path.DirectorySeparatorChar.ToString()))
+                baseDir += Path.DirectorySeparatorChar;
             string full = Path.GetFullPath(PathProg + fn);
             if (full.Length <= baseDir.Length || !full.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase))
                 return null;
