@@ -12,6 +12,9 @@ done
 
 dotnet build Backend.slnx -c Release || exit 1
 
+# The SFTP tests' user and remote folder (needs root).
+bash 003_RennoRen/tests/sftp-user.sh || exit 1
+
 export MONO_IOMAP=all MONO_MANAGED_WATCHER=1
 export LD_LIBRARY_PATH="$top/stubs/win32${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)

@@ -12,7 +12,7 @@ namespace TestKit
 
         public StandIn(string script, params string[] args)
         {
-            ProcessStartInfo info = new ProcessStartInfo("python3") { UseShellExecute = false, RedirectStandardOutput = true };
+            ProcessStartInfo info = new ProcessStartInfo("/usr/bin/python3") { UseShellExecute = false, RedirectStandardOutput = true };
             info.Arguments = Quote(Path.Combine(Top, "stubs", script));
             foreach (string arg in args)
                 info.Arguments += " " + Quote(arg);
