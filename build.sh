@@ -17,7 +17,7 @@ bash 003_RennoRen/tests/sftp-user.sh || exit 1
 
 export MONO_IOMAP=all MONO_MANAGED_WATCHER=1
 export LD_LIBRARY_PATH="$top/stubs/win32${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
-runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
+runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 passed=0; failed=0
 for tests in */tests/*/bin/Release/net48/*.Tests.dll; do
   log=$(mktemp)

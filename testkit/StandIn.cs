@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Threading;
 
 namespace TestKit
 {
@@ -47,6 +48,17 @@ namespace TestKit
         public void Dispose()
         {
             try { process.Kill(); } catch { }
+        }
+    }
+
+    public static class Wait
+    {
+        /// <summary>Waits up to the given time for the condition, and gives its last value.</summary>
+        public static bool For(Func<bool> condition, int seconds = 30)
+        {
+            for (int i = 0; i < seconds * 10 && !condition(); i++)
+                Thread.Sleep(100);
+            return condition();
         }
     }
 }

@@ -67,18 +67,11 @@ namespace JMR.Tests
             jmr = fixture;
         }
 
-        private static bool WaitFor(Func<bool> condition, int seconds = 30)
-        {
-            for (int i = 0; i < seconds * 10 && !condition(); i++)
-                Thread.Sleep(100);
-            return condition();
-        }
-
         [Fact]
         public void R1_R2_StartPostsTheHeartbeatAndStoresThePayloadInProg()
         {
             string log = Path.Combine(jmr.State, "posts.log");
-            Assert.True(WaitFor(() => File.Exists(log)));
+            Assert.True(Wait.For(() => File.Exists(log)));
             string post = File.ReadLines(log).First();
             string host = Dns.GetHostName();
             string addresses = string.Concat(Dns.GetHostEntry(host).AddressList
@@ -89,7 +82,7 @@ namespace JMR.Tests
             Assert.Contains("\"boxMessage\": \"" + host + addresses + "\"", post);
             Assert.True(jmr.FlagSeen);
 
-            Assert.True(WaitFor(() => File.Exists(Path.Combine(jmr.Root, "Prog/hello.txt"))));
+            Assert.True(Wait.For(() => File.Exists(Path.Combine(jmr.Root, "Prog/hello.txt"))));
             Assert.Equal("Hello from the page", File.ReadAllText(Path.Combine(jmr.Root, "Prog/hello.txt")));
             Assert.False(File.Exists(Path.Combine(jmr.Root, "evil.txt")));
         }
@@ -116,7 +109,7 @@ namespace JMR.Tests
         {
             File.WriteAllText(Path.Combine(jmr.Root, "Prog/JMR.cmd"), "JMSUPDATE\r\n");
             string setup = Path.Combine(jmr.Root, "Spool/Temp/setup-jms-exe.exe");
-            Assert.True(WaitFor(() => File.Exists(setup) && new FileInfo(setup).Length > 0));
+            Assert.True(Wait.For(() => File.Exists(setup) && new FileInfo(setup).Length > 0));
             Assert.Equal("setup program", File.ReadAllText(setup));
             Assert.True(File.Exists(Path.Combine(jmr.Root, "LastGood/Prog/jms.ini")));
             Assert.True(File.Exists(Path.Combine(jmr.Root, "LastGood/JMT/Bin/JMT.exe")));

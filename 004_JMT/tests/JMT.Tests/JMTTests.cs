@@ -46,13 +46,6 @@ namespace JMT.Tests
             jmt = fixture;
         }
 
-        private static bool WaitFor(Func<bool> condition, int seconds = 30)
-        {
-            for (int i = 0; i < seconds * 10 && !condition(); i++)
-                Thread.Sleep(100);
-            return condition();
-        }
-
         private static readonly System.Collections.Concurrent.BlockingCollection<Action> uiWork = StartUiThread();
 
         /// <summary>One STA thread runs every form of these tests: Mono's timers tick on the first UI thread only.</summary>
@@ -108,8 +101,8 @@ namespace JMT.Tests
         {
             jmt.Prepare(2);
             ServiceBase service = ServiceManager.Start(typeof(JMTService), jmt.Root);
-            Assert.True(WaitFor(() => File.Exists(Path.Combine(jmt.Root, "Work/Posts.dat"))));
-            Assert.True(WaitFor(() => PostCount() == 2));
+            Assert.True(Wait.For(() => File.Exists(Path.Combine(jmt.Root, "Work/Posts.dat"))));
+            Assert.True(Wait.For(() => PostCount() == 2));
             Assert.False(JMT_Code.ServerDown);
 
             // The order file is read and taken away once its order is done.
@@ -120,7 +113,7 @@ namespace JMT.Tests
             Assert.False(File.Exists(orders));
 
             ServiceManager.Stop(service);
-            Assert.True(WaitFor(() => JMT_Code.ServerDown));
+            Assert.True(Wait.For(() => JMT_Code.ServerDown));
             Assert.False(JMT_Code.ServerRunning);
         }
 
@@ -165,11 +158,11 @@ namespace JMT.Tests
             OnForm(() => new JMTControlPanel(), (form, pump) =>
             {
                 Assert.Equal("Solvetra Server", form.Text);
-                Assert.True(WaitFor(() => PostCount() == 3 && File.Exists(Path.Combine(jmt.Root, "Work/Posts.dat"))));
+                Assert.True(Wait.For(() => PostCount() == 3 && File.Exists(Path.Combine(jmt.Root, "Work/Posts.dat"))));
                 pump();
                 Assert.Equal("Starting", Find<Label>(form, "lblServerState").Text);
             });
-            Assert.True(WaitFor(() => JMT_Code.ServerDown));
+            Assert.True(Wait.For(() => JMT_Code.ServerDown));
         }
     }
 }
