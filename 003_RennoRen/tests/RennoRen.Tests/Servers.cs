@@ -19,7 +19,6 @@ namespace RennoRen.Tests
         {
             process = Process.Start(new ProcessStartInfo(program, arguments.Replace("{port}", Port.ToString()))
             { UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true });
-            process.ErrorDataReceived += (s, e) => { };
             process.BeginErrorReadLine();
             process.BeginOutputReadLine();
             for (int i = 0; i < 100; i++)
