@@ -964,7 +964,7 @@ namespace JMT
                 if (Pos < 0) Pos = CmdList.IndexOf('\n');
                 if (Pos < 0) Pos = CmdList.Length;
                 string CmdOrg = CmdList.Substring(0, Pos).ToUpper();
-                for (; Pos < CmdList.Length; Pos++) if (CmdList.Substring(Pos, 1).CompareTo(" ") < 0) break;
+                for (; Pos < CmdList.Length; Pos++) if (CmdList[Pos] >= ' ') break;
                 CmdList = CmdList.Substring(Pos);
                 if (Cmd.CompareTo("STOP") == 0)
                 {

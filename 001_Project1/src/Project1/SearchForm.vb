@@ -57,6 +57,7 @@ Friend Class SearchForm
 	Private Sub Command1_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Command1.Click
         dblPai = 3.1415926535897931
         intMoji_count = 0
+        ReDim str_Works(6, 0), str_Works_2(6, 0)
 		strSerch = ComboBox1.Text
 		strSerach_1 = strSerch
 		If CheckBox4.CheckState = System.Windows.Forms.CheckState.Checked Then

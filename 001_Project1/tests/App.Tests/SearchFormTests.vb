@@ -64,14 +64,19 @@ Public Class SearchFormTests
     <Fact>
     Public Sub P3_PairSearchFindsTextTwoNearTextOne()
         Dim driver As New FormDriver(Drawing)
+        driver.Answer = DialogResult.Yes
         driver.Run(Sub(form)
                        form.CheckBox3.CheckState = CheckState.Checked
+                       ' A pair not found, answered Yes, leaves the form open for the next search.
+                       form.ComboBox2.Text = "ZZZ"
+                       form.Command1.PerformClick()
                        form.ComboBox2.Text = "XYZ"
                    End Sub)
-        ' Only the ABC of group 1 lies within 10 mm of paper from XYZ.
+        ' Only the ABC of group 1 lies within 10 mm of paper from XYZ, counted once.
         Assert.Equal("12 34 2200 4000 " & vbCrLf, driver.ReadFile("temp.txt"))
-        Assert.Equal("【 ABC + XYZ 】" & vbCr & vbCr & "1  個見つかりました。", driver.Messages.Single())
-        Assert.StartsWith("10" & vbCrLf & " 1 " & vbCrLf & " 0 " & vbCrLf & " 1 " & vbCrLf & "XYZ" & vbCrLf & "DEF", driver.ReadFile("jms_2.dat"))
+        Assert.Equal({"【 ABC + ZZZ 】  は見つかりませんでした。" & vbCrLf & vbCrLf & "他の文字を検索しますか？。",
+                      "【 ABC + XYZ 】" & vbCr & vbCr & "1  個見つかりました。"}, driver.Messages)
+        Assert.StartsWith("10" & vbCrLf & " 1 " & vbCrLf & " 0 " & vbCrLf & " 1 " & vbCrLf & "XYZ" & vbCrLf & "ZZZ" & vbCrLf & "DEF", driver.ReadFile("jms_2.dat"))
     End Sub
 
     <Fact>

@@ -105,14 +105,18 @@ namespace JMT.Tests
             Assert.True(Wait.For(() => PostCount() == 2));
             Assert.False(JMT_Code.ServerDown);
 
-            // The order file is read and taken away once its order is done.
+            // The order file is taken away and each of its orders is done: STOP, then START reads jms.ini again.
+            jmt.Prepare(4);
             string orders = Path.Combine(jmt.Root, "Prog/JMT.cmd");
-            File.WriteAllText(orders, "RESETALLJMCEXCEPT 3\r\n");
+            File.WriteAllText(orders, "STOP\r\nSTART\r\n");
             MethodInfo obey = typeof(JMT_Code).GetMethod("OnCommandFileCreated", BindingFlags.NonPublic | BindingFlags.Static);
-            Assert.True(System.Threading.Tasks.Task.Run(() => obey.Invoke(null, new object[] { null, EventArgs.Empty })).Wait(10000));
+            System.Threading.Tasks.Task obeying = System.Threading.Tasks.Task.Run(() => obey.Invoke(null, new object[] { null, EventArgs.Empty }));
+            Assert.True(Wait.For(() => PostCount() == 4 && File.Exists(Path.Combine(jmt.Root, "Work/Posts.dat"))));
             Assert.False(File.Exists(orders));
+            Assert.False(JMT_Code.ServerDown);
 
             ServiceManager.Stop(service);
+            Assert.True(obeying.Wait(30000));
             Assert.True(Wait.For(() => JMT_Code.ServerDown));
             Assert.False(JMT_Code.ServerRunning);
         }
