@@ -1173,6 +1173,7 @@ namespace RennoRen
                         var streamReader = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                         String strResponse = streamReader.ReadToEnd();
                         Reply = strResponse;
+                        streamReader.Close();
                     }
                     catch (WebException ex)
                     {
@@ -1187,6 +1188,7 @@ namespace RennoRen
                         }
                         var streamReader = new StreamReader(httpErrorResponse.GetResponseStream());
                         String ererrorResponse = streamReader.ReadToEnd();
+                        streamReader.Close();
                         Reply = "HTTPrequest ERROR: " + intErrorCode + " " + ererrorResponse;
                     }
                     if (!String.IsNullOrWhiteSpace(Reply))

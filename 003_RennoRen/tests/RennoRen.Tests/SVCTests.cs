@@ -96,6 +96,21 @@ namespace RennoRen.Tests
         }
 
         [Fact]
+        public void S2_WebrequestJsonCallsInARowToOneServerEachAnswer()
+        {
+            using (JsonEndpoint endpoint = new JsonEndpoint())
+            {
+                for (int call = 1; call <= 4; call++)
+                {
+                    string reply = null;
+                    Assert.True(System.Threading.Tasks.Task.Run(() => svc.WebrequestJson(endpoint.Url + "?name=call" + call, "GET", "", "", "", "", "", "", false, true, out reply)).Wait(10000));
+                    Assert.Equal("{\"result\":{\"method\":\"GET\",\"length\":0}}", reply);
+                    Assert.Equal(call, endpoint.Received.Count);
+                }
+            }
+        }
+
+        [Fact]
         public void S2_WebrequestJsonTriesThreeTimesOn504()
         {
             using (JsonEndpoint endpoint = new JsonEndpoint())
@@ -136,20 +151,23 @@ namespace RennoRen.Tests
         {
             const string user = ServersFixture.SftpUser, pw = ServersFixture.SftpPassword;
             string port = servers.Sftp.Port.ToString();
-            File.WriteAllText(Path.Combine(servers.Work, "sftp-up.txt"), "over SFTP");
+            string content = string.Concat(Enumerable.Repeat("over SFTP\n", 20000));
+            File.WriteAllText(Path.Combine(servers.Work, "sftp-up.txt"), content);
 
             Assert.True(svc.SFtpUpload("127.0.0.1", user, pw, "sftp-up.txt", port));
             Assert.True(svc.SFtpUpload("127.0.0.1", user, pw, "sftp-up.txt", port, user + "/renamed.txt"));
-            Assert.Equal("over SFTP", File.ReadAllText("/" + user + "/renamed.txt"));
+            Assert.Equal(content, File.ReadAllText("/" + user + "/renamed.txt"));
             string[] names = svc.SFtpDirectory("127.0.0.1", user, pw, port).Split('\n');
             Assert.Contains("sftp-up.txt", names);
             Assert.Contains("renamed.txt", svc.SFtpDirectory("127.0.0.1", user, pw, port, "/" + user).Split('\n'));
 
             File.Delete(Path.Combine(servers.Work, "sftp-up.txt"));
-            string local = svc.SFtpDownload("127.0.0.1", user, pw, "sftp-up.txt", port);
-            Assert.Equal("over SFTP", File.ReadAllText(local));
+            // 200,000 bytes come down about as fast as they went up.
+            string local = null;
+            Assert.True(System.Threading.Tasks.Task.Run(() => local = svc.SFtpDownload("127.0.0.1", user, pw, "sftp-up.txt", port)).Wait(10000));
+            Assert.Equal(content, File.ReadAllText(local));
             Assert.Equal("", svc.SFtpDownload("127.0.0.1", user, pw, "..\\escaped.txt", port));
-            Assert.Equal("over SFTP", File.ReadAllText(svc.SFtpDownload2("127.0.0.1", user, pw, "/" + user + "/renamed.txt", port)));
+            Assert.Equal(content, File.ReadAllText(svc.SFtpDownload2("127.0.0.1", user, pw, "/" + user + "/renamed.txt", port)));
 
             Assert.Equal("Deleted", svc.SFtpDelete("127.0.0.1", user, pw, "sftp-up.txt", port));
             Assert.Equal("Deleted", svc.SFtpDelete2("127.0.0.1", user, pw, "/" + user + "/renamed.txt", port));

@@ -82,6 +82,7 @@ namespace RennoRen.Tests
                 byte[] data = Encoding.UTF8.GetBytes(reply);
                 context.Response.StatusCode = status;
                 context.Response.ContentType = "application/json";
+                context.Response.ContentLength64 = data.Length;
                 context.Response.OutputStream.Write(data, 0, data.Length);
                 context.Response.Close();
             }
