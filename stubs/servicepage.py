@@ -1,32 +1,42 @@
 #!/usr/bin/env python3
 """Stand-in for the servers that JMR and JMT talk to, which can't be had here: the service page
-(http://service.example/svc.aspx, and JMT's log page http://svc.logservice.example/svc.aspx) and
-the setup download (http://updates.example). It listens on 127.0.0.1 and is reached as an HTTP
-proxy: through ProxyServer/ProxyPort in jms.ini or Mono's http_proxy variable.
+(https://service.example/svc.aspx, and JMT's log page https://svc.logservice.example/svc.aspx) and
+the setup download (https://updates.example). It listens on 127.0.0.1 and is reached as an HTTP
+proxy: through ProxyServer/ProxyPort in jms.ini or Mono's http_proxy variable. It answers CONNECT
+and speaks TLS for those hosts with the certificate it is given.
 
 The page answers a POST without form fields with a form holding __VIEWSTATE and
 __EVENTVALIDATION. A second POST must carry them back with boxCMD (JMRHB or ERROR),
 boxSerialNr, boxPassword and boxMessage; it is logged as one JSON line and answered with the
 files of the payload folder as FILE=name[length] records. While a file named "fail" lies in the
-state folder, the page answers 500. The download serves the setup file it is given.
+state folder, the page answers 500; while a file named "novalidation" lies there, its form has no
+__EVENTVALIDATION. The download serves the setup file it is given.
 
-  servicepage.py <state folder> <payload folder> <setup file> [seconds to live]
+  servicepage.py <state folder> <payload folder> <setup file> <server cert.pem> <server key.pem> [seconds to live]
 It prints the port it listens on, and stops by itself after the given time (600 s by default).
 """
 import json
 import os
 import secrets
+import socketserver
+import ssl
 import sys
 import threading
 import urllib.parse
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
 
-state_dir, payload_dir, setup_file = sys.argv[1:4]
-lifetime = float(sys.argv[4]) if len(sys.argv) > 4 else 600
+state_dir, payload_dir, setup_file, server_cert, server_key = sys.argv[1:6]
+lifetime = float(sys.argv[6]) if len(sys.argv) > 6 else 600
 issued = set()
+HOSTS = ("service.example", "svc.logservice.example", "updates.example")
+context = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
+context.load_cert_chain(server_cert, server_key)
 
 
 class Handler(BaseHTTPRequestHandler):
+    protocol_version = "HTTP/1.1"
+    host = None
+
     def answer(self, status, body, content_type="text/html; charset=utf-8"):
         data = body.encode("utf-8") if isinstance(body, str) else body
         self.send_response(status)
@@ -35,22 +45,41 @@ class Handler(BaseHTTPRequestHandler):
         self.end_headers()
         self.wfile.write(data)
 
+    def do_CONNECT(self):
+        host = self.path.rsplit(":", 1)[0]
+        if host not in HOSTS:
+            return self.answer(403, "forbidden")
+        self.send_response(200, "Connection established")
+        self.end_headers()
+        try:
+            self.connection = context.wrap_socket(self.connection, server_side=True)
+        except (ssl.SSLError, OSError):
+            self.close_connection = True
+            return
+        self.rfile = self.connection.makefile("rb")
+        self.wfile = socketserver._SocketWriter(self.connection)
+        self.host = host
+        self.close_connection = False
+
     def do_GET(self):
-        if urllib.parse.urlsplit(self.path).hostname == "updates.example":
+        if self.host == "updates.example":
             with open(setup_file, "rb") as f:
                 return self.answer(200, f.read(), "application/octet-stream")
         self.answer(404, "not found")
 
     def do_POST(self):
-        url = urllib.parse.urlsplit(self.path)
         length = int(self.headers.get("Content-Length") or 0)
         form = urllib.parse.parse_qs(self.rfile.read(length).decode("utf-8"), keep_blank_values=True)
-        if url.path.lower() != "/svc.aspx" or url.hostname not in ("service.example", "svc.logservice.example"):
+        if self.path.lower() != "/svc.aspx" or self.host not in ("service.example", "svc.logservice.example"):
             return self.answer(404, "not found")
         if os.path.exists(os.path.join(state_dir, "fail")):
             return self.answer(500, "server error")
         if "__VIEWSTATE" not in form:
             view_state, validation = secrets.token_urlsafe(24), secrets.token_urlsafe(16)
+            if os.path.exists(os.path.join(state_dir, "novalidation")):
+                issued.add((view_state, ""))
+                return self.answer(200, '<form method="post" action="svc.aspx">'
+                                   f'<input type="hidden" name="__VIEWSTATE" id="__VIEWSTATE" value="{view_state}" /></form>')
             issued.add((view_state, validation))
             return self.answer(200, '<form method="post" action="svc.aspx">'
                                f'<input type="hidden" name="__VIEWSTATE" id="__VIEWSTATE" value="{view_state}" />'
@@ -61,7 +90,7 @@ class Handler(BaseHTTPRequestHandler):
                 or fields.get("boxCMD") not in ("JMRHB", "ERROR")
                 or not all(k in fields for k in ("boxSerialNr", "boxPassword", "boxMessage"))):
             return self.answer(400, "bad request")
-        fields["host"] = url.hostname
+        fields["host"] = self.host
         with open(os.path.join(state_dir, "posts.log"), "a", encoding="utf-8") as log:
             log.write(json.dumps(fields) + "\n")
         body = ""

@@ -1593,7 +1593,7 @@ internal unsafe partial class Module1
 
     /// <summary>
     /// With the flag at 848 clear, tab 0 is always chosen. Otherwise the tab control at 4010 is
-    /// asked for its current selection with message 4911, which is TCM_GETCURSEL.
+    /// asked for its current selection with message 4875, which is TCM_GETCURSEL.
     /// </summary>
     internal static void JmsDlgOnTabNotify(CJMSDlg* self, tagNMHDR* pNMHDR, int* pResult)
     {
@@ -1603,7 +1603,7 @@ internal unsafe partial class Module1
         }
         else
         {
-            bgp(self, SendMessageA(*(HWND__**)((nint)self + 4010), 4911U, 0U, 0));
+            bgp(self, SendMessageA(*(HWND__**)((nint)self + 4010), 4875U, 0U, 0));
         }
     }
 
@@ -1899,6 +1899,7 @@ internal unsafe partial class Module1
         // The length includes the terminating NUL, so the converted text is terminated as well.
         var length = (int)(end - psz + 1);
         var fixedBuffer = (char*)((nint)self + 4);
+        *(char**)self = fixedBuffer;
         AllocateHeapBuffer((char**)self, length, fixedBuffer, 128);
         if (0 == MultiByteToWideChar(nCodePage, 0U, psz, length, *(char**)self, length))
         {
@@ -2352,10 +2353,7 @@ internal unsafe partial class Module1
                 // A backslash as the last path character clears the need for a separator. A
                 // backslash anywhere else is followed by more characters, which set the flag
                 // again, so only a trailing backslash suppresses the extra one.
-                if (92 != ch)
-                {
-                    needSeparator = true;
-                }
+                needSeparator = 92 != ch;
             }
             else if (needSeparator)
             {
@@ -2643,7 +2641,7 @@ internal unsafe partial class Module1
                             // If that growth fails, the method falls back to adding just 4
                             // entries. A second failure is caught further out, and then func is
                             // not registered.
-                            var moved = Marshal.ReAllocHGlobal(new IntPtr(begin), new IntPtr((int)(*__pexit_list_size * 4U + 8U)));
+                            var moved = Marshal.ReAllocHGlobal(new IntPtr(begin), new IntPtr((int)(*__pexit_list_size * 4U + 16U)));
                             end = (delegate*<void>*)((nint)moved.ToPointer() - (nint)begin + (nint)end);
                             begin = (delegate*<void>*)moved.ToPointer();
                             *__pexit_list_size += 4U;

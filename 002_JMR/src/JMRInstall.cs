@@ -80,7 +80,13 @@ namespace JMR
 							{
 								p.Start();
 							}
-							catch { };
+							catch (Exception x)
+							{
+								if (eLog != null)
+								{
+									eLog.WriteEntry("JMR-SC.BAT could not be started. Error: " + x.Message, EventLogEntryType.Error);
+								}
+							};
 						}
 						break;
 
@@ -165,10 +171,11 @@ namespace JMR
 				// entered in the configurator 
 				DomainName = (String)key.GetValue("Domain");
 				Password = (String)key.GetValue("Password");
-				if (DomainName == "")
+				if (String.IsNullOrEmpty(DomainName))
 				{
 					DomainName = Environment.UserDomainName;
 				}
+				key.Close();
 			}
 			else // use the default SolvetraServer-account
 			{
@@ -228,6 +235,8 @@ namespace JMR
 
 							grp.Dispose();
 						}
+						machinecontext.Dispose();
+						principalctx.Dispose();
 					}
 					else
 					{
@@ -264,6 +273,7 @@ namespace JMR
 								eLog.WriteEntry("SolvetraServer account created");
 							}
 						}
+						principalctx.Dispose();
 					}
 				}
 				catch (Exception x) // exception may happen if it is a user unknown by this machine e.g. an AD-user not connected to the machine 

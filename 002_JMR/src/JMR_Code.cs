@@ -325,7 +325,9 @@ namespace JMR
                     File.Delete(PathTempRoot + "setup-jms-exe.exe");
 
                 WebClient myWebClient = new WebClient();
-                myWebClient.DownloadFile("http://updates.example", PathTempRoot + "setup-jms-exe.exe");
+                if (ProxyServer.Length > 0)
+                    myWebClient.Proxy = new WebProxy(ProxyServer, Convert.ToInt32(ProxyPort));
+                myWebClient.DownloadFile("https://updates.example", PathTempRoot + "setup-jms-exe.exe");
 
                 if (!File.Exists(PathTempRoot + "setup-jms-exe.exe"))
                 {
@@ -753,6 +755,8 @@ namespace JMR
 
             //Parse the __EVENTVALIDATION string
             int nPos1 = s.IndexOf(srchStr);
+            if (nPos1 < 0)
+                return "";
             int nPos2 = s.IndexOf(startStr, nPos1) + startStr.Length;
             int nPos3 = s.IndexOf("\"", nPos2);
             return System.Web.HttpUtility.UrlEncodeUnicode(s.Substring(nPos2, nPos3-nPos2));
@@ -760,7 +764,7 @@ namespace JMR
 
         private static void Nornedex360JmrHB(string ExtraMessage) 
         {
-            string curPage      = "http://service.example/svc.aspx";
+            string curPage      = "https://service.example/svc.aspx";
             try 
             {
                 HttpWebRequest req   = (HttpWebRequest) WebRequest.Create(
@@ -794,13 +798,15 @@ namespace JMR
                 string eValidation  = ExtractEventValidation(response);
                 string postData     = string.Format("__VIEWSTATE={0}&__EVENTVALIDATION={1}&boxSerialNr={2}&boxPassword={3}&" +
                         "boxCMD=JMRHB&boxMessage={4}&btnSubmit=Submit", 
-                        viewState, eValidation,
-                        SerialNr, Password, ExtraMessage);
+                        viewState, eValidation, System.Web.HttpUtility.UrlEncode(SerialNr),
+                        System.Web.HttpUtility.UrlEncode(Password), System.Web.HttpUtility.UrlEncode(ExtraMessage));
 
                 //New request object for login
                 req                 = WebRequest.Create(curPage) 
                         as HttpWebRequest;
                 req.Method          = "POST";
+                if (ProxyServer.Length > 0)
+                    req.Proxy            = new WebProxy(ProxyServer, Convert.ToInt32(ProxyPort));
                 req.ContentType     = "application/x-www-form-urlencoded";
 
                 //Write the login information
@@ -828,8 +834,9 @@ namespace JMR
                     nPos        = 0;
                     for (int n=0; n<10; n++) 
                     {
+                        int nFrom   = nPos;
                         nPos    = response.IndexOf("FILE=", nPos);
-                        if (nPos<0 || nPos>50)
+                        if (nPos<0 || nPos>nFrom+50)
                             break;
                         int nPos2 = response.IndexOf("[", nPos);
                         if (nPos2<0 || nPos2>nPos+100)
@@ -861,6 +868,10 @@ namespace JMR
             {
                 File.WriteAllText(PathProg + "jmrErr.log", webEx.Message + "\r\n" + webEx.Response);
             }           
+            catch (Exception ex) 
+            {
+                File.WriteAllText(PathProg + "jmrErr.log", ex.Message);
+            }
         }
 
         public class IniFile

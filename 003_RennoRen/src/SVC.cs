@@ -79,6 +79,7 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
 
                 JsonTextReader reader = new JsonTextReader(new StringReader(strResponse));
@@ -100,9 +101,12 @@ namespace RennoRen
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -181,15 +185,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -237,15 +245,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -281,15 +293,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -381,6 +397,7 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
 
                 JsonTextReader reader = new JsonTextReader(new StringReader(strResponse));
@@ -406,13 +423,16 @@ namespace RennoRen
                 }
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
                 if (ErFile != "")
                 {
                     System.IO.File.AppendAllText(ErFile, "\r\n\r\nStatusDescription: " + Reply + "\r\n\r\n");
                 }
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -460,15 +480,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -540,15 +564,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -605,15 +633,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -646,15 +678,19 @@ namespace RennoRen
             {
                 StreamReader stIn = new StreamReader(((HttpWebResponse)req.GetResponse()).GetResponseStream());
                 String strResponse = stIn.ReadToEnd();
+                stIn.Close();
                 Reply = strResponse;
             }
             catch (WebException ex)
             {
                 brc = false;
                 HttpWebResponse errorResponse = (HttpWebResponse)ex.Response;
-                Reply = errorResponse.StatusDescription;
+                Reply = errorResponse == null ? ex.Message : errorResponse.StatusDescription;
+                if (errorResponse == null)
+                    return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
                 String ererrorResponse = stInErr.ReadToEnd();
+                stInErr.Close();
                 if (ererrorResponse.Length > 0)
                 {
                     Reply = ererrorResponse;
@@ -1084,7 +1120,7 @@ namespace RennoRen
 
                 try
                 {
-                    if (String.IsNullOrWhiteSpace(Url) && String.IsNullOrWhiteSpace(Method))
+                    if (String.IsNullOrWhiteSpace(Url) || String.IsNullOrWhiteSpace(Method))
                     {
                         Reply = "{\"error\":\"Missing Url or Method\"}";
                         if (!ForceUnchangedOutput)
@@ -1127,7 +1163,7 @@ namespace RennoRen
                         try
                         {
                             var postString = message.Replace("\n", "").Replace("\r", "");
-                            byte[] byteArray = Encoding.ASCII.GetBytes(postString);
+                            byte[] byteArray = Encoding.UTF8.GetBytes(postString);
                             req.ContentLength = byteArray.Length;
                             Stream stream = req.GetRequestStream();
                             stream.Write(byteArray, 0, byteArray.Length);
@@ -1136,6 +1172,7 @@ namespace RennoRen
                         catch (Exception e)
                         {
                             Reply = "";
+                            return false;
                         }
                     }
 
@@ -1184,7 +1221,10 @@ namespace RennoRen
                         {
                             errors++;
                             if (errors < 3)
+                            {
+                                httpErrorResponse.Close();
                                 continue;
+                            }
                         }
                         var streamReader = new StreamReader(httpErrorResponse.GetResponseStream());
                         String ererrorResponse = streamReader.ReadToEnd();

@@ -98,9 +98,9 @@ namespace JMT
                 switch (s)
                 {
                     case "--Setup":
+                        OpenEventLog();
                         AddJMSAsUser();
                         CreateNornedexShare();
-                        OpenEventLog();
                         // Start the setup Form
                         Application.EnableVisualStyles();
                         Application.SetCompatibleTextRenderingDefault(false);
@@ -316,7 +316,7 @@ namespace JMT
         // Create share
         private static void CreateNornedexShare()
         {
-            // Define a share giving Everyone full access
+            // Define a share giving full access to SolvetraUser, the share account that AddJMSAsUser sets up
             string NornedexRoot = PathNornedexRoot;
             string NornedexPath = NornedexRoot + @"Share";
             string shareName = "NornedexShare";
@@ -325,23 +325,24 @@ namespace JMT
             {
                 ManagementClass mc = new ManagementClass("Win32_Share");
                 ManagementBaseObject inPar = mc.GetMethodParameters("Create");
-                SecurityIdentifier sidEveryone = new SecurityIdentifier(WellKnownSidType.WorldSid, null);
-                byte[] sid = new byte[sidEveryone.BinaryLength];
-                sidEveryone.GetBinaryForm(sid, 0);
+                string shareDomain = IsComputerMemberOfDomain ? DomainName : MachineName;
+                SecurityIdentifier sidShareUser = (SecurityIdentifier)new NTAccount(shareDomain, "SolvetraUser").Translate(typeof(SecurityIdentifier));
+                byte[] sid = new byte[sidShareUser.BinaryLength];
+                sidShareUser.GetBinaryForm(sid, 0);
                 // Create a Trustee for the ACE.
                 // This trustee will hold the user account name and sid.
-                ManagementObject TrusteeEveryone =
+                ManagementObject TrusteeShareUser =
                     new ManagementClass(new ManagementPath("Win32_Trustee"), null);
-                TrusteeEveryone["Domain"] = "NT Authority";
-                TrusteeEveryone["Name"] = "Everyone";
-                TrusteeEveryone["SID"] = sid;
+                TrusteeShareUser["Domain"] = shareDomain;
+                TrusteeShareUser["Name"] = "SolvetraUser";
+                TrusteeShareUser["SID"] = sid;
                 // Create an ACE (access control entry) for the share
                 // This ACE will apply to the trustee.
                 ManagementObject ACE = new ManagementClass(new ManagementPath("Win32_Ace"), null);
                 ACE["AccessMask"] = 0x1F01FF;
                 ACE["AceFlags"] = 3; // AceFlag: 0x03 = OBJECT_INHERIT_ACE (0x01) | CONTAINER_INHERIT_ACE (0x02) ; 
                 ACE["AceType"] = 0; // AceType: 0 = Access Allowed; 1 = Access Denied
-                ACE["Trustee"] = TrusteeEveryone;
+                ACE["Trustee"] = TrusteeShareUser;
 
                 // Create another Win32 object, this one the security descriptor
                 // This object will be attached to the actual share
@@ -368,7 +369,7 @@ namespace JMT
                 // If creation failed (e.g. share exists), update the existing share
                 if ((uint)(outPar.Properties["ReturnValue"].Value) != 0)
                 {
-                    ManagementObject mo = new ManagementObject(@"\\root\cimv2:Win32_Share.Name='NornedexShare'");
+                    ManagementObject mo = new ManagementObject(@"root\cimv2:Win32_Share.Name='NornedexShare'");
                     mo.InvokeMethod("SetShareInfo", new Object[] { Int32.MaxValue, description, Security });
                 }
             }
@@ -403,7 +404,7 @@ namespace JMT
                 }
                 DomainName = (string)PrefReg.GetValue("Domain");
                 Password = (string)PrefReg.GetValue("Password");
-                if (DomainName == "")
+                if (string.IsNullOrEmpty(DomainName))
                 {
                     DomainName = Environment.UserDomainName;
                 }
@@ -476,6 +477,8 @@ namespace JMT
                         user.PasswordNeverExpires = true;
                         user.Save();
                     }
+                    pcMachine.Dispose();
+                    pcDomain.Dispose();
                 }
                 else
                 {
@@ -528,6 +531,7 @@ namespace JMT
                             user.PasswordNeverExpires = true;
                             user.Save();
                         }
+                    pcMachine.Dispose();
                 }
             }
             catch (Exception Ex)

@@ -519,7 +519,7 @@ namespace JMT
                                         {
                                             if (sb[1] == 'M' || sb[1] == 'm')
                                             {
-                                                if (JMShWnd == 0 && ProcId == JMS.Id)     // Is the windowname of JMS ?
+                                                if (JMShWnd == 0 && JMS != null && ProcId == JMS.Id)     // Is the windowname of JMS ?
                                                 {
                                                     if (sb[2] == 'S' || sb[2] == 's')     // Is the windowname of JMS ?
                                                     {
@@ -841,6 +841,7 @@ namespace JMT
 		        JMSStart("KILL");
 		        return;
 	        }
+	        if ((Process)sender != JMS) return;   // the watchdog has restarted JMS already
 	        JMSStart("[JMT] Exit of JMS and restarted process");
 	        NotAllWindowHandlesFound=true;
         }
@@ -1140,6 +1141,7 @@ namespace JMT
             string valueDelimiter = "value=\"";
 
             int iStart = s.IndexOf(viewStateNameDelimiter);
+            if (iStart < 0) return "";
             int iEnd = s.IndexOf(valueDelimiter, iStart) + valueDelimiter.Length;
             int iEnd2 = s.IndexOf("\"", iEnd);
 
@@ -1151,6 +1153,7 @@ namespace JMT
             string valueDelimiter = "value=\"";
 
             int iStart = s.IndexOf(viewStateNameDelimiter);
+            if (iStart < 0) return "";
             int iEnd = s.IndexOf(valueDelimiter, iStart) + valueDelimiter.Length;
             int iEnd2 = s.IndexOf("\"", iEnd);
 
@@ -1159,7 +1162,7 @@ namespace JMT
         private static void Nornedex360Log(string ErrorMessage)
         {
             if (ServerShuttingDown == true) return;
-            string Page = "http://svc.logservice.example/svc.aspx";
+            string Page = "https://svc.logservice.example/svc.aspx";
 
             if (ErrorMessage.Length < 10 || ErrorMessage.Substring(0, 10).ToUpper() != "PROCESSING")
             {
@@ -1184,7 +1187,7 @@ namespace JMT
                 string eventValidation = ExtractEventValidation(Line);
 
                 string POSTErrorLog = string.Format("__VIEWSTATE={0}&__EVENTVALIDATION={1}&boxSerialNr={2}&boxPassword={3}&boxCMD=ERROR&boxMessage={4}&btnSubmit=Submit",
-                                        viewState, eventValidation, SerialNr, Password, ErrorMessage);
+                                        viewState, eventValidation, HttpUtility.UrlEncode(SerialNr), HttpUtility.UrlEncode(Password), HttpUtility.UrlEncode(ErrorMessage));
                 HttpWebRequest wrERROR = WebRequest.Create(Page) as HttpWebRequest;
                 wrERROR.Method = "POST";
                 wrERROR.ContentType = "application/x-www-form-urlencoded";

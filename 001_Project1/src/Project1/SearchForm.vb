@@ -58,6 +58,9 @@ Friend Class SearchForm
         dblPai = 3.1415926535897931
         intMoji_count = 0
         ReDim str_Works(6, 0), str_Works_2(6, 0)
+        intFl = 0
+        dblCut = 0
+        wbuff.Length = 0
 		strSerch = ComboBox1.Text
 		strSerach_1 = strSerch
 		If CheckBox4.CheckState = System.Windows.Forms.CheckState.Checked Then
@@ -105,14 +108,14 @@ Friend Class SearchForm
         ' history holds no duplicates.
         If ComboBox1.FindStringExact(ComboBox1.Text) = -1 Then
             If ComboBox1.Items.Count > 10 Then
-                ComboBox1.Items.RemoveAt(0)
+                ComboBox1.Items.RemoveAt(ComboBox1.Items.Count - 1)
             End If
             ComboBox1.Items.Insert(0, ComboBox1.Text)
         End If
         If CheckBox3.CheckState = CheckState.Checked Then
             If ComboBox2.FindStringExact(ComboBox2.Text) = -1 Then
                 If ComboBox2.Items.Count > 10 Then
-                    ComboBox2.Items.RemoveAt(0)
+                    ComboBox2.Items.RemoveAt(ComboBox2.Items.Count - 1)
                 End If
                 ComboBox2.Items.Insert(0, ComboBox2.Text)
             End If
@@ -341,7 +344,7 @@ Skip_loop:
                         dblDistance = Math.Sqrt((dblx1 - dblX2) ^ 2 + (dblY1 - dblY2) ^ 2)
                         ' The lower bound drops a label paired with itself when both search texts
                         ' match the same label.
-                        If dblDistance < CDbl(TextBox1.Text) And dblDistance > 0.00001 Then
+                        If dblDistance < Val(TextBox1.Text) And dblDistance > 0.00001 Then
                             dblMotobairitu = Val(strHs(Val("&h" & strLg) + 1))
                             dblImabairitu = Val(strHs(Val("&h" & str_Works_2(6, intCount_2)) + 1))
                             ' The second label's point is rescaled from its group to the header
@@ -409,7 +412,7 @@ Skip_loop:
                     End If
                 End If
             Next intCount
-            If CheckBox6.CheckState = CheckState.Checked Then
+            If CheckBox6.CheckState = CheckState.Checked And intMax <> 0 Then
                 If RadioButton1.Checked = True Then
                     With wbuff
                         .Append(CStr(dblKiten_X))
@@ -460,8 +463,8 @@ Skip_loop:
             End If
         Else
             ' Without the range option, numeric mode reports the maximum or minimum that the loop
-            ' above found.
-            If CheckBox7.CheckState = System.Windows.Forms.CheckState.Checked Then
+            ' above found, or that no label was numeric.
+            If CheckBox7.CheckState = System.Windows.Forms.CheckState.Checked Or intMax = 0 Then
                 If intMoji_count = 0 Then
                     strMessage = "【 数値と判断できるものがありませんでした。 】  "
                 Else

@@ -77,6 +77,16 @@ Public Class SearchFormTests
         Assert.Equal({"【 ABC + ZZZ 】  は見つかりませんでした。" & vbCrLf & vbCrLf & "他の文字を検索しますか？。",
                       "【 ABC + XYZ 】" & vbCr & vbCr & "1  個見つかりました。"}, driver.Messages)
         Assert.StartsWith("10" & vbCrLf & " 1 " & vbCrLf & " 0 " & vbCrLf & " 1 " & vbCrLf & "XYZ" & vbCrLf & "ZZZ" & vbCrLf & "DEF", driver.ReadFile("jms_2.dat"))
+
+        ' An empty distance finds no pair.
+        Dim noDistance As New FormDriver(Drawing)
+        noDistance.Answer = DialogResult.No
+        noDistance.Run(Sub(form)
+                           form.CheckBox3.CheckState = CheckState.Checked
+                           form.ComboBox2.Text = "XYZ"
+                           form.TextBox1.Text = ""
+                       End Sub)
+        Assert.Equal({"【 ABC + XYZ 】  は見つかりませんでした。" & vbCrLf & vbCrLf & "他の文字を検索しますか？。"}, noDistance.Messages)
     End Sub
 
     <Fact>

@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -32,15 +33,17 @@ namespace JMR.Tests
             Setup = Path.Combine(State, "setup.bin");
             File.WriteAllText(Setup, "setup program");
             File.WriteAllText(Path.Combine(Payload, "hello.txt"), "Hello from the page");
+            File.WriteAllText(Path.Combine(Payload, "about.txt"), "A second file, sent first, as the page sends its files by name.");
             File.WriteAllText(Path.Combine(Payload, "..\\evil.txt"), "outside Prog");
-            Page = new StandIn("servicepage.py", State, Payload, Setup);
+            Process.Start("bash", Path.Combine(StandIn.Top, "testkit/make-test-certs.sh") + " " + State + " -").WaitForExit();
+            Page = new StandIn("servicepage.py", State, Payload, Setup, Path.Combine(State, "server.pem"), Path.Combine(State, "server.key"));
             Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" + Page.Port + "/");
 
             foreach (string folder in new[] { "Prog", "JMT/Bin", "Spool/Temp" })
                 Directory.CreateDirectory(Path.Combine(Root, folder));
             File.WriteAllText(Path.Combine(Root, "JMT/Bin/JMT.exe"), "jmt");
             File.WriteAllText(Path.Combine(Root, "Prog/jms.ini"),
-                "[NornedexSettings]\r\nSerialNr=S-1001\r\nPassword=secret\r\nProxyServer=127.0.0.1\r\nProxyPort=" + Page.Port + "\r\n");
+                "[NornedexSettings]\r\nSerialNr=S-1001\r\nPassword=se+cr&t=1\r\nProxyServer=127.0.0.1\r\nProxyPort=" + Page.Port + "\r\n");
 
             // The heartbeat writes jmrHB.FLG at once; the watchdog takes it away when it starts.
             Task<ServiceBase> start = Task.Run(() => ServiceManager.Start(typeof(JMRService), Root));
@@ -78,13 +81,47 @@ namespace JMR.Tests
                 .Where(a => a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork).Select(a => "|" + a));
             Assert.Contains("\"boxCMD\": \"JMRHB\"", post);
             Assert.Contains("\"boxSerialNr\": \"S-1001\"", post);
-            Assert.Contains("\"boxPassword\": \"secret\"", post);
+            Assert.Contains("\"boxPassword\": \"se+cr&t=1\"", post);
             Assert.Contains("\"boxMessage\": \"" + host + addresses + "\"", post);
             Assert.True(jmr.FlagSeen);
 
             Assert.True(Wait.For(() => File.Exists(Path.Combine(jmr.Root, "Prog/hello.txt"))));
             Assert.Equal("Hello from the page", File.ReadAllText(Path.Combine(jmr.Root, "Prog/hello.txt")));
             Assert.False(File.Exists(Path.Combine(jmr.Root, "evil.txt")));
+            Assert.True(File.Exists(Path.Combine(jmr.Root, "Prog/about.txt")));
+        }
+
+        private static void Heartbeat(string message)
+        {
+            typeof(JMR_Code).GetMethod("Nornedex360JmrHB", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { message });
+        }
+
+        [Fact]
+        public void R2_HeartbeatWithoutEventValidationAndThroughTheIniProxyAlone()
+        {
+            string log = Path.Combine(jmr.State, "posts.log"), novalidation = Path.Combine(jmr.State, "novalidation");
+            File.WriteAllText(novalidation, "");
+            try
+            {
+                Heartbeat("no validation");
+            }
+            finally
+            {
+                File.Delete(novalidation);
+            }
+            Assert.Contains("\"boxMessage\": \"no validation\"", File.ReadAllText(log));
+
+            IWebProxy proxy = WebRequest.DefaultWebProxy;
+            WebRequest.DefaultWebProxy = new WebProxy();
+            try
+            {
+                Heartbeat("ini proxy");
+            }
+            finally
+            {
+                WebRequest.DefaultWebProxy = proxy;
+            }
+            Assert.Contains("\"boxMessage\": \"ini proxy\"", File.ReadAllText(log));
         }
 
         [Fact]
@@ -94,14 +131,29 @@ namespace JMR.Tests
             File.WriteAllText(fail, "");
             try
             {
-                typeof(JMR_Code).GetMethod("Nornedex360JmrHB", BindingFlags.NonPublic | BindingFlags.Static)
-                    .Invoke(null, new object[] { "test" });
+                Heartbeat("test");
             }
             finally
             {
                 File.Delete(fail);
             }
-            Assert.Contains("500", File.ReadAllText(Path.Combine(jmr.Root, "Prog/jmrErr.log")));
+            string errors = Path.Combine(jmr.Root, "Prog/jmrErr.log");
+            Assert.Contains("500", File.ReadAllText(errors));
+
+            // A proxy port that is no number is logged as well.
+            FieldInfo port = typeof(JMR_Code).GetField("ProxyPort", BindingFlags.NonPublic | BindingFlags.Static);
+            object saved = port.GetValue(null);
+            File.Delete(errors);
+            port.SetValue(null, "");
+            try
+            {
+                Heartbeat("test");
+            }
+            finally
+            {
+                port.SetValue(null, saved);
+            }
+            Assert.True(File.Exists(errors));
         }
 
         [Fact]

@@ -20,7 +20,7 @@ namespace RennoRen.EInvoicing.Tests
 
         public EInvoicingFixture()
         {
-            Process.Start("bash", Path.Combine(StandIn.Top, "003_RennoRen/tests/make-test-certs.sh") + " " + Work + " YOUR_CERTIFICATE_PASSWORD").WaitForExit();
+            Process.Start("bash", Path.Combine(StandIn.Top, "testkit/make-test-certs.sh") + " " + Work + " YOUR_CERTIFICATE_PASSWORD").WaitForExit();
             string accounts = Path.Combine(Work, "accounts.json");
             File.WriteAllText(accounts, @"{
   ""ibanity"": {""client_id"": ""YOUR_IBANITY_CLIENT_ID"", ""client_secret"": ""YOUR_IBANITY_CLIENT_SECRET"",
@@ -134,6 +134,19 @@ namespace RennoRen.EInvoicing.Tests
             Assert.False(svc.PepPolUBLStatus("!" + EInvoicingFixture.User, EInvoicingFixture.Password, id, out reply));
             Assert.True(svc.PepPolUBLUpload(EInvoicingFixture.User + "!", EInvoicingFixture.Password, EInvoicingFixture.Licence, "invoice.xml", out reply));
             Assert.True(svc.PepPolUBLStatus("!" + EInvoicingFixture.User, EInvoicingFixture.Password, Id(reply), out reply));
+
+            // No answer at all: the call fails with the reason.
+            System.Net.IWebProxy proxy = System.Net.WebRequest.DefaultWebProxy;
+            System.Net.WebRequest.DefaultWebProxy = new System.Net.WebProxy("http://127.0.0.1:1/");
+            try
+            {
+                Assert.False(svc.PepPolUBLStatus(EInvoicingFixture.User, EInvoicingFixture.Password, id, out reply));
+                Assert.NotEqual("", reply);
+            }
+            finally
+            {
+                System.Net.WebRequest.DefaultWebProxy = proxy;
+            }
         }
     }
 }

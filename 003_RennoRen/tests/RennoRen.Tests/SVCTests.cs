@@ -86,6 +86,8 @@ namespace RennoRen.Tests
                 Assert.True(svc.WebrequestJson(endpoint.Url, "POST", "", "", "X-Key", "k1", "<order><id>7</id></order>", "", false, true, out reply));
                 Assert.Equal("POST application/json\n{\"order\":{\"id\":\"7\"}}", endpoint.Received.Last());
                 Assert.StartsWith("{\"result\"", reply);
+                Assert.True(svc.WebrequestJson(endpoint.Url, "POST", "", "", "", "", "{\"name\":\"Café Ørsted\"}", "", false, true, out reply));
+                Assert.Equal("POST application/json\n{\"name\":\"Café Ørsted\"}", endpoint.Received.Last());
 
                 string file = Path.Combine(servers.Work, "invoice.xml");
                 File.WriteAllText(file, "<Invoice>1</Invoice>");

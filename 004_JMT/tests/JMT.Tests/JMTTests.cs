@@ -1,5 +1,7 @@
 using System;
+using System.Diagnostics;
 using System.IO;
+using System.Net;
 using System.Reflection;
 using System.Threading;
 using System.ServiceProcess;
@@ -119,6 +121,44 @@ namespace JMT.Tests
             Assert.True(obeying.Wait(30000));
             Assert.True(Wait.For(() => JMT_Code.ServerDown));
             Assert.False(JMT_Code.ServerRunning);
+        }
+
+        [Fact]
+        public void T1_LoggedEventsReachTheLogPage()
+        {
+            string state = StandIn.NewFolder("jmt-page");
+            // Mono keeps its trust store in the home folder it started with, not in the fixture's HOME.
+            ProcessStartInfo certs = new ProcessStartInfo("bash", Path.Combine(StandIn.Top, "testkit/make-test-certs.sh") + " " + state + " -") { UseShellExecute = false };
+            certs.EnvironmentVariables["HOME"] = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile);
+            Process.Start(certs).WaitForExit();
+            FieldInfo serialNr = typeof(JMT_Code).GetField("SerialNr", BindingFlags.NonPublic | BindingFlags.Static);
+            FieldInfo password = typeof(JMT_Code).GetField("Password", BindingFlags.NonPublic | BindingFlags.Static);
+            MethodInfo log = typeof(JMT_Code).GetMethod("Nornedex360Log", BindingFlags.NonPublic | BindingFlags.Static);
+            object[] saved = { serialNr.GetValue(null), password.GetValue(null), JMT_Code.ServerShuttingDown, WebRequest.DefaultWebProxy };
+            using (StandIn page = new StandIn("servicepage.py", state, state, state, Path.Combine(state, "server.pem"), Path.Combine(state, "server.key")))
+            {
+                try
+                {
+                    serialNr.SetValue(null, "S-1001");
+                    password.SetValue(null, "se+cr&t");
+                    JMT_Code.ServerShuttingDown = false;
+                    WebRequest.DefaultWebProxy = new WebProxy("127.0.0.1", page.Port);
+                    log.Invoke(null, new object[] { "JMS & JMH + restarted" });
+                    // A page without __EVENTVALIDATION takes the message too.
+                    File.WriteAllText(Path.Combine(state, "novalidation"), "");
+                    log.Invoke(null, new object[] { "no validation" });
+                }
+                finally
+                {
+                    serialNr.SetValue(null, saved[0]);
+                    password.SetValue(null, saved[1]);
+                    JMT_Code.ServerShuttingDown = (bool)saved[2];
+                    WebRequest.DefaultWebProxy = (IWebProxy)saved[3];
+                }
+            }
+            string posts = File.ReadAllText(Path.Combine(state, "posts.log"));
+            Assert.Contains("\"boxPassword\": \"se+cr&t\", \"boxCMD\": \"ERROR\", \"boxMessage\": \"JMS & JMH + restarted\"", posts);
+            Assert.Contains("\"boxMessage\": \"no validation\"", posts);
         }
 
         [Fact]

@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
-# Test setup for the e-invoicing tests: a test authority, made once for this user and added to
-# Mono's trust store, a server certificate for the three service hosts, and the client certificate
-# file IbanityP.jam, opened with the given password.
+# Test setup for the tests that reach a stand-in over TLS: a test authority, made once for this user
+# and added to Mono's trust store, a server certificate for the service hosts of SVC, JMR and JMT,
+# and SVC's client certificate file IbanityP.jam, opened with the given password.
 #   make-test-certs.sh <folder> <password>
 set -eu
 authority="$HOME/.cache/backend-test-authority"
@@ -19,7 +19,7 @@ sign() { # name, extensions
   printf '%s\n' "$2" > "$1.ext"
   openssl x509 -req -in "$1.csr" -CA ca.pem -CAkey ca.key -CAcreateserial -days 2 -extfile "$1.ext" -out "$1.pem" 2>/dev/null
 }
-sign server "subjectAltName=DNS:api.ibanity.com,DNS:api.codabox.com,DNS:sandbox-api.codabox.com
+sign server "subjectAltName=DNS:api.ibanity.com,DNS:api.codabox.com,DNS:sandbox-api.codabox.com,DNS:service.example,DNS:svc.logservice.example,DNS:updates.example
 extendedKeyUsage=serverAuth"
 sign client "extendedKeyUsage=clientAuth"
 openssl pkcs12 -export -in client.pem -inkey client.key -out IbanityP.jam -passout "pass:$2" \
