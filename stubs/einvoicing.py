@@ -22,12 +22,12 @@ import datetime
 import json
 import re
 import secrets
-import socketserver
 import ssl
 import sys
 import threading
 import uuid
-from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
+from http.server import ThreadingHTTPServer
+from tunnel import TunnelHandler
 
 with open(sys.argv[1], encoding="utf-8") as f:
     accounts = json.load(f)
@@ -58,9 +58,8 @@ def now():
     return datetime.datetime.now(datetime.timezone.utc).isoformat()
 
 
-class Handler(BaseHTTPRequestHandler):
-    protocol_version = "HTTP/1.1"
-    host = None
+class Handler(TunnelHandler):
+    contexts = contexts
 
     def answer(self, status, body, headers=()):
         data = json.dumps(body).encode("utf-8")
@@ -71,23 +70,6 @@ class Handler(BaseHTTPRequestHandler):
             self.send_header(name, value)
         self.end_headers()
         self.wfile.write(data)
-
-    def do_CONNECT(self):
-        host = self.path.rsplit(":", 1)[0]
-        if host not in contexts:
-            self.send_error(403)
-            return
-        self.send_response(200, "Connection established")
-        self.end_headers()
-        try:
-            self.connection = contexts[host].wrap_socket(self.connection, server_side=True)
-        except (ssl.SSLError, OSError):
-            self.close_connection = True
-            return
-        self.rfile = self.connection.makefile("rb")
-        self.wfile = socketserver._SocketWriter(self.connection)
-        self.host = host
-        self.close_connection = False
 
     def body(self):
         return self.rfile.read(int(self.headers.get("Content-Length") or 0))

@@ -18,12 +18,12 @@ It prints the port it listens on, and stops by itself after the given time (600 
 import json
 import os
 import secrets
-import socketserver
 import ssl
 import sys
 import threading
 import urllib.parse
-from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
+from http.server import ThreadingHTTPServer
+from tunnel import TunnelHandler
 
 state_dir, payload_dir, setup_file, server_cert, server_key = sys.argv[1:6]
 lifetime = float(sys.argv[6]) if len(sys.argv) > 6 else 600
@@ -33,9 +33,8 @@ context = ssl.SSLContext(ssl.PROTOCOL_TLS_SERVER)
 context.load_cert_chain(server_cert, server_key)
 
 
-class Handler(BaseHTTPRequestHandler):
-    protocol_version = "HTTP/1.1"
-    host = None
+class Handler(TunnelHandler):
+    contexts = {host: context for host in HOSTS}
 
     def answer(self, status, body, content_type="text/html; charset=utf-8"):
         data = body.encode("utf-8") if isinstance(body, str) else body
@@ -44,22 +43,6 @@ class Handler(BaseHTTPRequestHandler):
         self.send_header("Content-Length", str(len(data)))
         self.end_headers()
         self.wfile.write(data)
-
-    def do_CONNECT(self):
-        host = self.path.rsplit(":", 1)[0]
-        if host not in HOSTS:
-            return self.answer(403, "forbidden")
-        self.send_response(200, "Connection established")
-        self.end_headers()
-        try:
-            self.connection = context.wrap_socket(self.connection, server_side=True)
-        except (ssl.SSLError, OSError):
-            self.close_connection = True
-            return
-        self.rfile = self.connection.makefile("rb")
-        self.wfile = socketserver._SocketWriter(self.connection)
-        self.host = host
-        self.close_connection = False
 
     def do_GET(self):
         if self.host == "updates.example":

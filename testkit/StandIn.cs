@@ -33,6 +33,17 @@ namespace TestKit
             }
         }
 
+        /// <summary>
+        /// Runs make-test-certs.sh for the folder. Mono keeps its trust store in the home folder it
+        /// started with, so the script gets that one even where a test has changed HOME.
+        /// </summary>
+        public static void MakeCertificates(string folder, string password)
+        {
+            ProcessStartInfo info = new ProcessStartInfo("bash", Quote(Path.Combine(Top, "testkit", "make-test-certs.sh")) + " " + Quote(folder) + " " + Quote(password)) { UseShellExecute = false };
+            info.EnvironmentVariables["HOME"] = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile);
+            Process.Start(info).WaitForExit();
+        }
+
         public static string NewFolder(string name)
         {
             string folder = Path.Combine(Path.GetTempPath(), name + "-" + Guid.NewGuid().ToString("N"));

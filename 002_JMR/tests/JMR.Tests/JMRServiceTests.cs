@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -35,7 +34,7 @@ namespace JMR.Tests
             File.WriteAllText(Path.Combine(Payload, "hello.txt"), "Hello from the page");
             File.WriteAllText(Path.Combine(Payload, "about.txt"), "A second file, sent first, as the page sends its files by name.");
             File.WriteAllText(Path.Combine(Payload, "..\\evil.txt"), "outside Prog");
-            Process.Start("bash", Path.Combine(StandIn.Top, "testkit/make-test-certs.sh") + " " + State + " -").WaitForExit();
+            StandIn.MakeCertificates(State, "-");
             Page = new StandIn("servicepage.py", State, Payload, Setup, Path.Combine(State, "server.pem"), Path.Combine(State, "server.key"));
             Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" + Page.Port + "/");
 

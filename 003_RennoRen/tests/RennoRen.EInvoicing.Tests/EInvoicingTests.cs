@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Text.RegularExpressions;
 using TestKit;
@@ -20,7 +19,7 @@ namespace RennoRen.EInvoicing.Tests
 
         public EInvoicingFixture()
         {
-            Process.Start("bash", Path.Combine(StandIn.Top, "testkit/make-test-certs.sh") + " " + Work + " YOUR_CERTIFICATE_PASSWORD").WaitForExit();
+            StandIn.MakeCertificates(Work, "YOUR_CERTIFICATE_PASSWORD");
             string accounts = Path.Combine(Work, "accounts.json");
             File.WriteAllText(accounts, @"{
   ""ibanity"": {""client_id"": ""YOUR_IBANITY_CLIENT_ID"", ""client_secret"": ""YOUR_IBANITY_CLIENT_SECRET"",

@@ -1,5 +1,4 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Reflection;
@@ -127,10 +126,7 @@ namespace JMT.Tests
         public void T1_LoggedEventsReachTheLogPage()
         {
             string state = StandIn.NewFolder("jmt-page");
-            // Mono keeps its trust store in the home folder it started with, not in the fixture's HOME.
-            ProcessStartInfo certs = new ProcessStartInfo("bash", Path.Combine(StandIn.Top, "testkit/make-test-certs.sh") + " " + state + " -") { UseShellExecute = false };
-            certs.EnvironmentVariables["HOME"] = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile);
-            Process.Start(certs).WaitForExit();
+            StandIn.MakeCertificates(state, "-");
             FieldInfo serialNr = typeof(JMT_Code).GetField("SerialNr", BindingFlags.NonPublic | BindingFlags.Static);
             FieldInfo password = typeof(JMT_Code).GetField("Password", BindingFlags.NonPublic | BindingFlags.Static);
             MethodInfo log = typeof(JMT_Code).GetMethod("Nornedex360Log", BindingFlags.NonPublic | BindingFlags.Static);
