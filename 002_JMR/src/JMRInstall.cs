@@ -30,13 +30,13 @@ namespace JMR
 		static extern bool SHGetSpecialFolderPath(IntPtr hwndOwner, [Out] StringBuilder lpszPath, int nFolder, bool fCreate);
 		static void Main(string[] args)
 		{
-			String updir = Application.ExecutablePath;
+			String exePath = Application.ExecutablePath;
 			// The root is the part of the path before \JMT\, keeping the trailing backslash; for
 			// C:\X\JMT\BIN\JMR.EXE it is C:\X\.
-			int i = updir.ToUpper().LastIndexOf("\\JMT\\");
+			int i = exePath.ToUpper().LastIndexOf("\\JMT\\");
 			if (i > 0)
 			{
-				PathNornedexRoot = updir.Substring(0, i + 1);
+				PathNornedexRoot = exePath.Substring(0, i + 1);
 			}
 			else
 			{
@@ -99,8 +99,8 @@ namespace JMR
 						break;
 
 					case "--debug":
-						JMR_Code jMR_Code = new JMR_Code();
-						jMR_Code.OnStart();
+						JMR_Code jmrCode = new JMR_Code();
+						jmrCode.OnStart();
 						// Keeps the process alive in debug mode so the code started by OnStart
 						// goes on running without a service host.
 						while (true) {} // wait ...

@@ -7,7 +7,7 @@ namespace JMR
     /// </summary>
     public class JMRService : ServiceBase
     {
-        private JMR_Code jMR_Code = new JMR_Code();
+        private JMR_Code jmrCode = new JMR_Code();
 
         public JMRService()
         {
@@ -16,12 +16,12 @@ namespace JMR
 
         protected override void OnStart(string[] args)
         {
-            jMR_Code.OnStart();
+            jmrCode.OnStart();
         }
 
         protected override void OnStop()
         {
-            jMR_Code.OnStop();
+            jmrCode.OnStop();
         }
     }
 }

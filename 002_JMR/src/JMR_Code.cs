@@ -187,23 +187,22 @@ namespace JMR
         {
             while (!ServerShuttingDown) 
             {
-                string what = string.Empty;
-                what        = Dns.GetHostName();
-                IPAddress[] addrs   = Dns.GetHostEntry(what).AddressList;
+                string hostAndAddresses = Dns.GetHostName();
+                IPAddress[] addrs   = Dns.GetHostEntry(hostAndAddresses).AddressList;
                 int i;
                 for (i=0; i < addrs.Length; i++)
                 {
                     if (addrs[i].AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork)
-                        what += "|" + addrs[i].ToString();
+                        hostAndAddresses += "|" + addrs[i].ToString();
                 }
-                Nornedex360JmrHB(what);
+                Nornedex360JmrHB(hostAndAddresses);
                 Thread.Sleep(60000);
             }
         }
         private static Thread thdJMR;
         private static void JMRRunChecks() 
         {
-            int iJmrHB, iDmy=0;
+            int iJmrHB, iMinutes=0;
 
             iJmrHB = 0;
             while (!ServerShuttingDown)
@@ -217,7 +216,7 @@ namespace JMR
                 iJmrHB ++;
 
                 Thread.Sleep(60000);
-                iDmy++;
+                iMinutes++;
                 string s = PathJmtBin + "JMRRstrt.bat";
                 if (File.Exists(s))
                     File.Delete(s);
@@ -226,7 +225,7 @@ namespace JMR
                     // restart this program
                     RestartJMR();
                 }
-                if (iDmy > 30 || (iDmy % 3) != 0)
+                if (iMinutes > 30 || (iMinutes % 3) != 0)
                     continue;
 
                 ServiceController sc = null;
@@ -276,7 +275,7 @@ namespace JMR
             bool     isMono  = false;
             bool     jmtIsUp = false;
             bool     jmtIsOn = false;
-            bool     brcmdL  = false;
+            bool     jmtIsService = false;
 
             ServiceController sc   = null;
             string runningServiceName = "";
@@ -284,14 +283,14 @@ namespace JMR
             {
                 sc                      = new System.ServiceProcess.ServiceController("JMT");
                 runningServiceName      = sc.ServiceName;
-                brcmdL                  = true;
+                jmtIsService            = true;
             }
             catch 
             {
                 //  Processor or service not found
             }
 
-            if (!brcmdL) 
+            if (!jmtIsService) 
             {
                 //   JMT is not running as service (e.g. is_mono)
                 if (System.Diagnostics.Process.GetProcessesByName("JMT").Count() > 0) 
@@ -331,7 +330,7 @@ namespace JMR
 
                 if (!File.Exists(PathTempRoot + "setup-jms-exe.exe"))
                 {
-                    if (brcmdL) 
+                    if (jmtIsService) 
                     {
                         if (jmtIsUp)
                             sc.Start();
@@ -400,7 +399,7 @@ namespace JMR
                 return true;
             }
 
-            if (brcmdL) 
+            if (jmtIsService) 
             {
                 sc.Start();
             } 
@@ -456,7 +455,7 @@ namespace JMR
 
             if (File.Exists(PathNornedexRoot + "WaitRestartJMT.bat"))
                 File.Delete(PathNornedexRoot + "WaitRestartJMT.bat");
-            if (brcmdL) 
+            if (jmtIsService) 
             {
                 sc = new ServiceController("JMT");
                 if(sc.Status.Equals(ServiceControllerStatus.Running)) 
@@ -502,7 +501,7 @@ namespace JMR
                         File.Delete(PathProg + "JMC.OK");
                     if (File.Exists(PathProg + "JAMACON.SER"))
                         File.Delete(PathProg + "JAMACON.SER");
-                    if (brcmdL) 
+                    if (jmtIsService) 
                     {
                         sc.Start();
                     } 
@@ -637,18 +636,18 @@ namespace JMR
             int i;
             ServiceController sc = new ServiceController("JMT");
             string runningServiceName = "";
-            bool brcmdL = false;
+            bool jmtIsService = false;
             try 
             {
                 runningServiceName  = sc.ServiceName;
-                brcmdL              = true;
+                jmtIsService        = true;
             }
             catch 
             {
                 //  Processor or service not found
             }
 
-            if (!brcmdL) 
+            if (!jmtIsService) 
             {
                 if (!File.Exists(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonStartup)
                         + "\\Solvetra Server.lnk")) 
@@ -691,24 +690,24 @@ namespace JMR
         private static void RestartJMR() 
         {
             // Make de batch file
-            string bt = "net stop JMR\r\n";
-            bt        += "ping -n 6 127.0.0.1 >nul\r\n";
-            bt        += "copy jmr-new.exe jmr.exe /Y\r\n";
-            bt        += "del jmr-new.exe\r\n";
-            bt        += "net start JMR\r\n";
+            string batch = "net stop JMR\r\n";
+            batch        += "ping -n 6 127.0.0.1 >nul\r\n";
+            batch        += "copy jmr-new.exe jmr.exe /Y\r\n";
+            batch        += "del jmr-new.exe\r\n";
+            batch        += "net start JMR\r\n";
 
             string s = PathJmtBin + "JMRRstrt.bat";
             if (File.Exists(s))
                 File.Delete(s);
-            File.WriteAllText(s, bt);
-            Process prcS = new Process();
-            prcS.StartInfo.FileName = s;
-            prcS.StartInfo.WorkingDirectory = PathJmtBin;
-            prcS.StartInfo.UseShellExecute = true;
-            prcS.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden;
+            File.WriteAllText(s, batch);
+            Process prcBatch = new Process();
+            prcBatch.StartInfo.FileName = s;
+            prcBatch.StartInfo.WorkingDirectory = PathJmtBin;
+            prcBatch.StartInfo.UseShellExecute = true;
+            prcBatch.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden;
             try 
             {
-                prcS.Start();
+                prcBatch.Start();
             } 
             catch  
             {
@@ -726,7 +725,7 @@ namespace JMR
             return full;
         }
 
-        private static string ExtractViewState1(string s)
+        private static string ExtractViewState(string s)
         {
             string srchStr = "__VIEWSTATE";
             string startStr = "value=\"";
@@ -792,7 +791,7 @@ namespace JMR
                 reader.Close();
 
                 //Extract the required strings
-                string viewState    = ExtractViewState1(response);
+                string viewState    = ExtractViewState(response);
                 if (viewState.Length <= 0)
                     return;
                 string eValidation  = ExtractEventValidation(response);
