@@ -300,7 +300,7 @@ namespace JMR
                     if (File.Exists(PathNornedexRoot + "WaitRestartJMT.flg"))
                         File.Delete(PathNornedexRoot + "WaitRestartJMT.flg");
                     StreamWriter fl         = new StreamWriter(PathProg + "JMT.CMD");
-                    fl.Write("WM_ENDSESSION", 13);
+                    fl.Write("WM_ENDSESSION");
                     fl.Close();
                 } 
                 else if((string) Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree).GetValue("Mono", "0") == "1")
@@ -466,7 +466,7 @@ namespace JMR
             else if (jmtIsOn) 
             {
                 StreamWriter fl         = new StreamWriter(PathProg + "JMT.CMD");
-                fl.Write("WM_ENDSESSION", 13);
+                fl.Write("WM_ENDSESSION");
                 fl.Close();
             }
 
