@@ -25,7 +25,7 @@ namespace RennoRen
         String IbanityUrl = "https://api.ibanity.com";
         String IbanityClientID = "YOUR_IBANITY_CLIENT_ID";
         String IbanityClientSecret = "YOUR_IBANITY_CLIENT_SECRET";
-        String IbanityCertPasword = "YOUR_CERTIFICATE_PASSWORD";
+        String IbanityCertPassword = "YOUR_CERTIFICATE_PASSWORD";
         String IbanityPfxFilename = "IbanityP.jam";
         String IbanityToken = "";
         String PathToGeel = "";
@@ -47,7 +47,7 @@ namespace RennoRen
             if (IbanityToken == "")
             {
                 if (File.Exists(IbanityPfxFilename))
-                { IbanityCert = new X509Certificate2(IbanityPfxFilename, IbanityCertPasword); }
+                { IbanityCert = new X509Certificate2(IbanityPfxFilename, IbanityCertPassword); }
                 else
                 {
                     Reply = "Certificaat-bestand ontbreekt!";
@@ -105,11 +105,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
             catch (Exception ex)
@@ -173,7 +173,7 @@ namespace RennoRen
             req.ClientCertificates.Add(IbanityCert);
             req.ContentType = "application/vnd.api+json";
             req.Accept = "application/vnd.api+json";
-            req.Headers["Authorization"] = "Bearer " + IbanityToken; ;
+            req.Headers["Authorization"] = "Bearer " + IbanityToken;
             req.Method = "POST";
             using (var streamWriter = new StreamWriter(req.GetRequestStream()))
             {
@@ -196,11 +196,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -233,7 +233,7 @@ namespace RennoRen
             req.ClientCertificates.Add(IbanityCert);
             req.ContentType = "application/vnd.api+json";
             req.Accept = "application/vnd.api+json";
-            req.Headers["Authorization"] = "Bearer " + IbanityToken; ;
+            req.Headers["Authorization"] = "Bearer " + IbanityToken;
             req.Method = "POST";
             using (var streamWriter = new StreamWriter(req.GetRequestStream()))
             {
@@ -256,11 +256,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -287,7 +287,7 @@ namespace RennoRen
             req.ReadWriteTimeout = 10000;
             req.ClientCertificates.Add(IbanityCert);
             req.Accept = "application/vnd.api+json";
-            req.Headers["Authorization"] = "Bearer " + IbanityToken; ;
+            req.Headers["Authorization"] = "Bearer " + IbanityToken;
             req.Method = "GET";
             try
             {
@@ -304,11 +304,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -431,14 +431,14 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                     if (ErFile != "")
                     {
-                        System.IO.File.AppendAllText(ErFile, ererrorResponse);
+                        System.IO.File.AppendAllText(ErFile, errorText);
                     }
                 }
             }
@@ -474,7 +474,7 @@ namespace RennoRen
             req.ReadWriteTimeout = 10000;
             req.ClientCertificates.Add(IbanityCert);
             req.Accept = "application/vnd.api+json";
-            req.Headers["Authorization"] = "Bearer " + IbanityToken; ;
+            req.Headers["Authorization"] = "Bearer " + IbanityToken;
             req.Method = "GET";
             try
             {
@@ -491,11 +491,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -575,11 +575,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -589,7 +589,7 @@ namespace RennoRen
         {
             Reply = "";
             Boolean brc = true;
-            String boundry = "------------------------eb7d3e04622c2a8d";
+            String boundary = "------------------------eb7d3e04622c2a8d";
 
             String strURL = CodaBoxUrl;
             String strTokenId = CodaBoxCompanyToken;
@@ -606,13 +606,13 @@ namespace RennoRen
             req.UserAgent = "curl/7.54.0";
             req.Headers.Add("X-Software-Company", strTokenId);
             req.Credentials = new NetworkCredential(User, PW);
-            req.ContentType = "multipart/form-data; boundary=" + boundry;
+            req.ContentType = "multipart/form-data; boundary=" + boundary;
 
             FileInfo fileInfo = new FileInfo(FileName);
             long fileLength = fileInfo.Length;
             FileStream fs = new FileStream(FileName, FileMode.Open);
             Stream requestStream = req.GetRequestStream();
-            byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("--" + boundry + System.Environment.NewLine);
+            byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("--" + boundary + System.Environment.NewLine);
             requestStream.Write(boundarybytes, 0, boundarybytes.Length);
             string header = string.Format("Content-Disposition: form-data; name=\"file\"; filename=\"" + Path.GetFileName(FileName) + "\"\r\n");
             var headerBytes = Encoding.UTF8.GetBytes(header);
@@ -623,7 +623,7 @@ namespace RennoRen
             fs.CopyTo(requestStream);
             byte[] lineBreak = System.Text.Encoding.ASCII.GetBytes(System.Environment.NewLine);
             requestStream.Write(lineBreak, 0, lineBreak.Length);
-            byte[] endBytes = System.Text.Encoding.ASCII.GetBytes("--" + boundry + "--");
+            byte[] endBytes = System.Text.Encoding.ASCII.GetBytes("--" + boundary + "--");
             requestStream.Write(endBytes, 0, endBytes.Length);
 
             requestStream.Close();
@@ -644,11 +644,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -689,11 +689,11 @@ namespace RennoRen
                 if (errorResponse == null)
                     return false;
                 StreamReader stInErr = new StreamReader(errorResponse.GetResponseStream());
-                String ererrorResponse = stInErr.ReadToEnd();
+                String errorText = stInErr.ReadToEnd();
                 stInErr.Close();
-                if (ererrorResponse.Length > 0)
+                if (errorText.Length > 0)
                 {
-                    Reply = ererrorResponse;
+                    Reply = errorText;
                 }
             }
 
@@ -813,11 +813,11 @@ namespace RennoRen
             }
             try
             {
-                FtpWebRequest request3 = (FtpWebRequest)WebRequest.Create(Server);
-                request3.Method = WebRequestMethods.Ftp.DownloadFile;
-                request3.UseBinary = true;
-                request3.Credentials = new NetworkCredential(User, PW);
-                FtpWebResponse response = (FtpWebResponse)request3.GetResponse();
+                FtpWebRequest request = (FtpWebRequest)WebRequest.Create(Server);
+                request.Method = WebRequestMethods.Ftp.DownloadFile;
+                request.UseBinary = true;
+                request.Credentials = new NetworkCredential(User, PW);
+                FtpWebResponse response = (FtpWebResponse)request.GetResponse();
                 Stream responseStream = response.GetResponseStream();
                 int buffLength = 65536;
                 byte[] buffer = new byte[buffLength];
@@ -934,10 +934,10 @@ namespace RennoRen
             }
             try
             {
-                FtpWebRequest request4 = (FtpWebRequest)WebRequest.Create(Server);
-                request4.Credentials = new NetworkCredential(User, PW);
-                request4.Method = WebRequestMethods.Ftp.ListDirectory;
-                FtpWebResponse response = (FtpWebResponse)request4.GetResponse();
+                FtpWebRequest request = (FtpWebRequest)WebRequest.Create(Server);
+                request.Credentials = new NetworkCredential(User, PW);
+                request.Method = WebRequestMethods.Ftp.ListDirectory;
+                FtpWebResponse response = (FtpWebResponse)request.GetResponse();
                 Stream responseStream = response.GetResponseStream();
                 int buffLength = 65537;
                 int nBytes = 0;
@@ -1029,10 +1029,10 @@ namespace RennoRen
             }
             try
             {
-                FtpWebRequest request3 = (FtpWebRequest)WebRequest.Create(Server);
-                request3.Method = WebRequestMethods.Ftp.DeleteFile;
-                request3.Credentials = new NetworkCredential(User, PW);
-                FtpWebResponse response = (FtpWebResponse)request3.GetResponse();
+                FtpWebRequest request = (FtpWebRequest)WebRequest.Create(Server);
+                request.Method = WebRequestMethods.Ftp.DeleteFile;
+                request.Credentials = new NetworkCredential(User, PW);
+                FtpWebResponse response = (FtpWebResponse)request.GetResponse();
                 Stream responseStream = response.GetResponseStream();
                 int buffLength = 65537;
                 byte[] buffer = new byte[buffLength];
@@ -1178,15 +1178,15 @@ namespace RennoRen
 
                     if (FileName.IndexOf("\\") != -1)
                     {
-                        String boundry = "-------------------" + DateTime.Now.Ticks.ToString("x");
+                        String boundary = "-------------------" + DateTime.Now.Ticks.ToString("x");
                         req.UserAgent = "curl/7.54.0";
-                        req.ContentType = "multipart/form-data; boundary=" + boundry;
+                        req.ContentType = "multipart/form-data; boundary=" + boundary;
 
                         FileInfo fileInfo = new FileInfo(FileName);
                         long fileLength = fileInfo.Length;
                         FileStream fs = new FileStream(FileName, FileMode.Open);
                         Stream requestStream = req.GetRequestStream();
-                        byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("--" + boundry + System.Environment.NewLine);
+                        byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("--" + boundary + System.Environment.NewLine);
                         requestStream.Write(boundarybytes, 0, boundarybytes.Length);
                         string header = string.Format("Content-Disposition: form-data; name=\"file\"; filename=\"" + Path.GetFileName(FileName) + "\"\r\n");
                         var headerBytes = Encoding.UTF8.GetBytes(header);
@@ -1197,7 +1197,7 @@ namespace RennoRen
                         fs.CopyTo(requestStream);
                         byte[] lineBreak = System.Text.Encoding.ASCII.GetBytes(System.Environment.NewLine);
                         requestStream.Write(lineBreak, 0, lineBreak.Length);
-                        byte[] endBytes = System.Text.Encoding.ASCII.GetBytes("--" + boundry + "--");
+                        byte[] endBytes = System.Text.Encoding.ASCII.GetBytes("--" + boundary + "--");
                         requestStream.Write(endBytes, 0, endBytes.Length);
                         requestStream.Close();
                         fs.Close();
@@ -1227,9 +1227,9 @@ namespace RennoRen
                             }
                         }
                         var streamReader = new StreamReader(httpErrorResponse.GetResponseStream());
-                        String ererrorResponse = streamReader.ReadToEnd();
+                        String errorText = streamReader.ReadToEnd();
                         streamReader.Close();
-                        Reply = "HTTPrequest ERROR: " + intErrorCode + " " + ererrorResponse;
+                        Reply = "HTTPrequest ERROR: " + intErrorCode + " " + errorText;
                     }
                     if (!String.IsNullOrWhiteSpace(Reply))
                     {
@@ -1312,16 +1312,16 @@ namespace RennoRen
                         try
                         {
                             XML = XML.Replace("\"", "'");
-                            var doc1 = new XmlDocument();
-                            doc1.LoadXml(XML);
-                            Json = JsonConvert.SerializeXmlNode(doc1);
+                            var doc = new XmlDocument();
+                            doc.LoadXml(XML);
+                            Json = JsonConvert.SerializeXmlNode(doc);
                         }
                         catch
                         {
                             XML = "<" + nornedexXml + ">" + XML + "</" + nornedexXml + ">";
-                            var doc1 = new XmlDocument();
-                            doc1.LoadXml(XML);
-                            Json = JsonConvert.SerializeXmlNode(doc1);
+                            var doc = new XmlDocument();
+                            doc.LoadXml(XML);
+                            Json = JsonConvert.SerializeXmlNode(doc);
                         }
                         if (XML.IndexOf("<" + nornedexXml + ">") == 0)
                         {
