@@ -112,7 +112,7 @@ namespace RennoRen
                     Reply = errorText;
                 }
             }
-            catch (Exception ex)
+            catch
             {
                 brc = false;
             }
@@ -370,8 +370,7 @@ namespace RennoRen
                 | SecurityProtocolType.Tls11
                 | SecurityProtocolType.Tls12;
 
-            String URL = "";
-            URL = IbanityUrl + "/einvoicing/peppol/suppliers/" + License + "/invoices";
+            String URL = IbanityUrl + "/einvoicing/peppol/suppliers/" + License + "/invoices";
             if (CNflag == "yes" || CNflag == "YES")
             {
                 URL = IbanityUrl + "/einvoicing/peppol/suppliers/" + License + "/credit-notes";
@@ -385,8 +384,6 @@ namespace RennoRen
             req.Headers.Add("Content-Disposition", "inline; filename=\"" + FileName + "\"");
             req.Method = "POST";
 
-            FileInfo fileInfo = new FileInfo(FileName);
-            long fileLength = fileInfo.Length;
             FileStream fs = new FileStream(FileName, FileMode.Open);
             Stream requestStream = req.GetRequestStream();
             fs.CopyTo(requestStream);
@@ -463,8 +460,7 @@ namespace RennoRen
                 SecurityProtocolType.Tls
                 | SecurityProtocolType.Tls11
                 | SecurityProtocolType.Tls12;
-            String URL = "";
-            URL = IbanityUrl + "/einvoicing/peppol/suppliers/" + License + "/invoices/" + UBLId;
+            String URL = IbanityUrl + "/einvoicing/peppol/suppliers/" + License + "/invoices/" + UBLId;
             if (CNflag == "yes" || CNflag == "YES")
             {
                 URL = IbanityUrl + "/einvoicing/peppol/suppliers/" + License + "/credit-notes/" + UBLId;
@@ -608,8 +604,6 @@ namespace RennoRen
             req.Credentials = new NetworkCredential(User, PW);
             req.ContentType = "multipart/form-data; boundary=" + boundary;
 
-            FileInfo fileInfo = new FileInfo(FileName);
-            long fileLength = fileInfo.Length;
             FileStream fs = new FileStream(FileName, FileMode.Open);
             Stream requestStream = req.GetRequestStream();
             byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("--" + boundary + System.Environment.NewLine);
@@ -617,7 +611,7 @@ namespace RennoRen
             string header = string.Format("Content-Disposition: form-data; name=\"file\"; filename=\"" + Path.GetFileName(FileName) + "\"\r\n");
             var headerBytes = Encoding.UTF8.GetBytes(header);
             requestStream.Write(headerBytes, 0, headerBytes.Length);
-            var contentType = string.Format("Content-Type: application/xml\r\n\r\n");
+            var contentType = "Content-Type: application/xml\r\n\r\n";
             var contentTypeBytes = Encoding.ASCII.GetBytes(contentType);
             requestStream.Write(contentTypeBytes, 0, contentTypeBytes.Length);
             fs.CopyTo(requestStream);
@@ -845,7 +839,7 @@ namespace RennoRen
                 return ftpLocalTempFile;
 
             }
-            catch (Exception e)
+            catch
             {
                 return "";
             }
@@ -920,7 +914,7 @@ namespace RennoRen
                 }
                 return ftpLocalTempFile;
             }
-            catch (Exception e)
+            catch
             {
                 return "";
             }
@@ -953,7 +947,7 @@ namespace RennoRen
                 response.Close();
                 return fileList;
             }
-            catch (Exception e)
+            catch
             {
                 return "";
             }
@@ -1047,7 +1041,7 @@ namespace RennoRen
                 response.Close();
                 return fileList;
             }
-            catch (Exception e)
+            catch
             {
                 return "";
             }
@@ -1169,7 +1163,7 @@ namespace RennoRen
                             stream.Write(byteArray, 0, byteArray.Length);
                             stream.Close();
                         }
-                        catch (Exception e)
+                        catch
                         {
                             Reply = "";
                             return false;
@@ -1182,8 +1176,6 @@ namespace RennoRen
                         req.UserAgent = "curl/7.54.0";
                         req.ContentType = "multipart/form-data; boundary=" + boundary;
 
-                        FileInfo fileInfo = new FileInfo(FileName);
-                        long fileLength = fileInfo.Length;
                         FileStream fs = new FileStream(FileName, FileMode.Open);
                         Stream requestStream = req.GetRequestStream();
                         byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes("--" + boundary + System.Environment.NewLine);
@@ -1191,7 +1183,7 @@ namespace RennoRen
                         string header = string.Format("Content-Disposition: form-data; name=\"file\"; filename=\"" + Path.GetFileName(FileName) + "\"\r\n");
                         var headerBytes = Encoding.UTF8.GetBytes(header);
                         requestStream.Write(headerBytes, 0, headerBytes.Length);
-                        var contentType = string.Format("Content-Type: application/xml\r\n\r\n");
+                        var contentType = "Content-Type: application/xml\r\n\r\n";
                         var contentTypeBytes = Encoding.ASCII.GetBytes(contentType);
                         requestStream.Write(contentTypeBytes, 0, contentTypeBytes.Length);
                         fs.CopyTo(requestStream);
@@ -1214,7 +1206,7 @@ namespace RennoRen
                     }
                     catch (WebException ex)
                     {
-                        HttpWebResponse httpErrorResponse = (HttpWebResponse)(ex.Response as HttpWebResponse);
+                        HttpWebResponse httpErrorResponse = ex.Response as HttpWebResponse;
                         brc = false;
                         int intErrorCode = (int)httpErrorResponse.StatusCode;
                         if (intErrorCode == 504)
@@ -1240,7 +1232,7 @@ namespace RennoRen
                     }
 
                 }
-                catch (Exception e)
+                catch
                 {
                     brc = false;
                     Reply = "";
@@ -1268,7 +1260,7 @@ namespace RennoRen
                         var jsonString = jObject.ToString();
                         Xml = JsonConvert.DeserializeXNode(jsonString, nornedexXml).ToString();
                     }
-                    catch (Exception e)
+                    catch
                     {
                         XmlDocument dsXml = JsonConvert.DeserializeXmlNode(Json, nornedexXml);
                         using (var stringWriter = new StringWriter())
@@ -1292,7 +1284,7 @@ namespace RennoRen
                 }
 
             }
-            catch (Exception e)
+            catch
             {
                 Xml = "";
             }
