@@ -129,7 +129,7 @@ namespace JMT
                 int TresHold = -1;
                 if (JMShWnd != 0)
                 {
-	                if (MessageHelper.SendMessageTimeout(JMShWnd, 0x400+11, 0, 0, 0, 1000, out TresHold) != 0)
+	                if (MessageHelper.SendMessageTimeout(JMShWnd, WM_USER + 11, 0, 0, 0, 1000, out TresHold) != 0)
                     {
                         MessageHelper.ShowWindow(JMShWnd, 0 /*SW_HIDE*/);
                         if (TresHold != -1)
@@ -244,7 +244,7 @@ namespace JMT
                 for (int ScreenNr = 1; ScreenNr <= 4; ScreenNr++)
                 {
 	                if (JMChWnd[PostNr, ScreenNr] != 0) {
-                        MessageHelper.PostMessage(JMChWnd[PostNr, ScreenNr], 16, 0, 0); // send close message to jmc-x_y
+                        MessageHelper.PostMessage(JMChWnd[PostNr, ScreenNr], WM_CLOSE, 0, 0); // send close message to jmc-x_y
 	                }
 	                else 
                     {
@@ -253,7 +253,7 @@ namespace JMT
                 }
                 if (JMHhWnd[PostNr] != 0)
                 {
-                    MessageHelper.PostMessage(JMHhWnd[PostNr], 16, 0, 0); // send close message to jmh-x
+                    MessageHelper.PostMessage(JMHhWnd[PostNr], WM_CLOSE, 0, 0); // send close message to jmh-x
                 }
                 else
                 {
@@ -265,7 +265,7 @@ namespace JMT
             // Stop all processes
             if (JMShWnd != 0)
             {
-                if (ReloadOnlyFlag) MessageHelper.PostMessage(JMShWnd, 22, 0, 0);    // send close message to jms, only applications, no database
+                if (ReloadOnlyFlag) MessageHelper.PostMessage(JMShWnd, WM_ENDSESSION, 0, 0);    // send close message to jms, only applications, no database
                 else 
                 {
                     MessageHelper.PostMessage(JMShWnd, WM_CLOSE, 0, 0);          // send close message to jms
@@ -347,7 +347,7 @@ namespace JMT
             // a little shutdown may be too fast in closing JMS
             // this function must be used for updates !
             // so a resend shift may not appear where it already was
-            if (FastCloseJMS && JMShWnd != 0) MessageHelper.PostMessage(JMShWnd, 22, 0, 0);    // send close message to jms, only applications, no database
+            if (FastCloseJMS && JMShWnd != 0) MessageHelper.PostMessage(JMShWnd, WM_ENDSESSION, 0, 0);    // send close message to jms, only applications, no database
 
             if (eLog == null)
             {
@@ -368,7 +368,7 @@ namespace JMT
             ServerShuttingDown = true;
             if (JMS != null && JMShWnd != 0)
             {
-                MessageHelper.PostMessage(JMShWnd, 22, 0, 0); // send close message to jms, only applications, no database
+                MessageHelper.PostMessage(JMShWnd, WM_ENDSESSION, 0, 0); // send close message to jms, only applications, no database
             }
             for (int PostNr = 1; PostNr <= PostCount; PostNr++)
             {
@@ -429,7 +429,7 @@ namespace JMT
                 if (JMShWnd != 0)
                 {
                     int TresHold = 0;
-                    if (MessageHelper.SendMessageTimeout(JMShWnd, 0x400+11, 0, 0, 0, 60000, out TresHold) == 0)
+                    if (MessageHelper.SendMessageTimeout(JMShWnd, WM_USER + 11, 0, 0, 0, 60000, out TresHold) == 0)
                     {
                         JMSStart("WatchDog for JMS, killed and restarted !");
                         NotAllWindowHandlesFound = true;
@@ -448,7 +448,7 @@ namespace JMT
                     if (JMHhWnd[PostNr] != 0)
                     {
                         int TresHold = 0;
-                        if (MessageHelper.SendMessageTimeout(JMHhWnd[PostNr], 0x400+11, 0, 0, 0, 60000, out TresHold) == 0)
+                        if (MessageHelper.SendMessageTimeout(JMHhWnd[PostNr], WM_USER + 11, 0, 0, 0, 60000, out TresHold) == 0)
                         {
                             string PostName = ini.IniReadValue(string.Format("Post-{0:d3}_Settings", PostNr), "Name");
                             JMHStart(PostNr, "Watchdog for JMH-" + PostNr.ToString() + " [" + PostName + "], killed and restarted !");
@@ -467,7 +467,7 @@ namespace JMT
                         if (JMChWnd[PostNr, ScreenNr] != 0)
                         {
                             int TresHold = 0;
-                            if (MessageHelper.SendMessageTimeout(JMChWnd[PostNr, ScreenNr], 0x400+11, 0, 0, 0, 120000, out TresHold) == 0)
+                            if (MessageHelper.SendMessageTimeout(JMChWnd[PostNr, ScreenNr], WM_USER + 11, 0, 0, 0, 120000, out TresHold) == 0)
                             {
                                 string PostName = ini.IniReadValue(string.Format("Post-{0:d3}_Settings", PostNr), "Name");
                                 JMCStart(PostNr, ScreenNr, "Watchdog for JMC-" + PostNr.ToString() + "_" + ScreenNr.ToString()
@@ -536,7 +536,7 @@ namespace JMT
                                                             int TresHold = -1;
                                                             if (JMShWnd != 0)
                                                             {
-                                                                if (MessageHelper.SendMessageTimeout(JMShWnd, 0x400 + 11, 0, 0, 0, 1000, out TresHold) != 0)
+                                                                if (MessageHelper.SendMessageTimeout(JMShWnd, WM_USER + 11, 0, 0, 0, 1000, out TresHold) != 0)
                                                                 {
                                                                     MessageHelper.ShowWindow(JMShWnd, 0 /*SW_HIDE*/);
                                                                     if (TresHold != -1)
@@ -554,7 +554,7 @@ namespace JMT
                                                                             if (ServerShuttingDown) return;
                                                                             if (JMHhWnd[PostNr] != 0)
                                                                             {
-                                                                                MessageHelper.PostMessage(JMHhWnd[PostNr], 0x400 + 13, 0, 0);
+                                                                                MessageHelper.PostMessage(JMHhWnd[PostNr], WM_USER + 13, 0, 0);
                                                                                 System.Threading.Thread.Sleep(100);
                                                                             }
                                                                         }
@@ -582,9 +582,9 @@ namespace JMT
                                                                 {
                                                                     if (JMChWnd[i, j] != 0)
                                                                     {
-                                                                        MessageHelper.PostMessage(JMHhWnd[i], 0x400 + 10, JMChWnd[i, j], j - 1);
+                                                                        MessageHelper.PostMessage(JMHhWnd[i], WM_USER + 10, JMChWnd[i, j], j - 1);
                                                                         System.Threading.Thread.Sleep(50);
-                                                                        MessageHelper.PostMessage(JMChWnd[i, j], 0x400 + 10, JMHhWnd[i], 0);
+                                                                        MessageHelper.PostMessage(JMChWnd[i, j], WM_USER + 10, JMHhWnd[i], 0);
                                                                     }
                                                                 }
                                                             }
@@ -602,9 +602,9 @@ namespace JMT
                                                                         NewHandlesFound = true;
                                                                         if (JMHhWnd[i] != 0)
                                                                         {
-                                                                            MessageHelper.PostMessage(JMHhWnd[i], 0x400 + 10, JMChWnd[i, j], j - 1);
+                                                                            MessageHelper.PostMessage(JMHhWnd[i], WM_USER + 10, JMChWnd[i, j], j - 1);
                                                                             System.Threading.Thread.Sleep(50);
-                                                                            MessageHelper.PostMessage(JMChWnd[i, j], 0x400 + 10, JMHhWnd[i], 0);
+                                                                            MessageHelper.PostMessage(JMChWnd[i, j], WM_USER + 10, JMHhWnd[i], 0);
                                                                         }
                                                                     }
                                                                 }
@@ -1039,7 +1039,7 @@ namespace JMT
                         {
                             if (JMChWnd[i, k] != 0 && (JMCExceptNr != (((i - 1) * 5) + k)) )
                             {
-                                MessageHelper.PostMessage(JMChWnd[i, k], 0x400 + 12, JMCExceptNr, 0);
+                                MessageHelper.PostMessage(JMChWnd[i, k], WM_USER + 12, JMCExceptNr, 0);
                             }
                         }
                     }
@@ -1066,7 +1066,7 @@ namespace JMT
                             JMCReset[PostNr, ScreenNr] = true;
                             if (JMChWnd[PostNr, ScreenNr] != 0)
                             {
-                                MessageHelper.PostMessage(JMChWnd[PostNr, ScreenNr], 16, 0, 0); // send close message to jmc-x_y
+                                MessageHelper.PostMessage(JMChWnd[PostNr, ScreenNr], WM_CLOSE, 0, 0); // send close message to jmc-x_y
                             }
                             return;
                         }
@@ -1077,7 +1077,7 @@ namespace JMT
                             JMHReset[PostNr] = true;
                             if (JMHhWnd[PostNr] != 0)
                             {
-                                MessageHelper.PostMessage(JMHhWnd[PostNr], 16, 0, 0); // send close message to jmh
+                                MessageHelper.PostMessage(JMHhWnd[PostNr], WM_CLOSE, 0, 0); // send close message to jmh
                             }
                             else
                             {
@@ -1091,7 +1091,7 @@ namespace JMT
                                 JMCReset[PostNr, i] = true;
                                 if (JMChWnd[PostNr, i] != 0)
                                 {
-                                    MessageHelper.PostMessage(JMChWnd[PostNr, i], 16, 0, 0); // send close message to jmc-x_y
+                                    MessageHelper.PostMessage(JMChWnd[PostNr, i], WM_CLOSE, 0, 0); // send close message to jmc-x_y
                                 }
                                 else
                                 {
