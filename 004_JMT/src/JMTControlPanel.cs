@@ -15,7 +15,7 @@ namespace JMT
 
         private const int WM_ENDSESSION = 0x0016;
 
-        private JMT_Code jMT_Code = new JMT_Code();
+        private JMT_Code jmtCode = new JMT_Code();
 
         private IContainer components;
         private Label lblServerState;
@@ -31,7 +31,7 @@ namespace JMT
         private void JMTControlPanel_Load(object sender, EventArgs e)
         {
             if (Mode == "Start")
-                jMT_Code.OnStart();
+                jmtCode.OnStart();
             UpdateForm(sender, e);
         }
 
@@ -50,7 +50,7 @@ namespace JMT
         private void StopServer()
         {
             if (Mode == "Start")
-                jMT_Code.OnStop(false);
+                jmtCode.OnStop(false);
         }
 
         protected override void WndProc(ref Message m)
@@ -67,12 +67,12 @@ namespace JMT
 
         private void btnRestart_Click(object sender, EventArgs e)
         {
-            new System.Threading.Thread(jMT_Code.OnRestart).Start();
+            new System.Threading.Thread(jmtCode.OnRestart).Start();
         }
 
         private void btnShowHideJMS_Click(object sender, EventArgs e)
         {
-            jMT_Code.ShowHideJMS(false);
+            jmtCode.ShowHideJMS(false);
         }
 
         protected override void Dispose(bool disposing)

@@ -8,7 +8,7 @@ namespace JMT
     /// </summary>
     public class JMTService : ServiceBase
     {
-        private JMT_Code jMT_Code = new JMT_Code();
+        private JMT_Code jmtCode = new JMT_Code();
 
         public JMTService()
         {
@@ -18,17 +18,17 @@ namespace JMT
 
         protected override void OnStart(string[] args)
         {
-            jMT_Code.OnStart();
+            jmtCode.OnStart();
         }
 
         protected override void OnStop()
         {
-            jMT_Code.OnStop(true);
+            jmtCode.OnStop(true);
         }
 
         protected override void OnShutdown()
         {
-            jMT_Code.OnShutdown();
+            jmtCode.OnShutdown();
         }
     }
 }

@@ -205,8 +205,8 @@ namespace JMT
 
             if (PathNornedexRoot == null || PathNornedexRoot.Length == 0)
             {
-                RegistryKey RegKey2 = Registry.LocalMachine.CreateSubKey("Software\\Solvetra\\JMS", RegistryKeyPermissionCheck.ReadSubTree);
-                PathNornedexRoot = (string)RegKey2.GetValue("PathNornedexRoot");
+                RegistryKey RegKey = Registry.LocalMachine.CreateSubKey("Software\\Solvetra\\JMS", RegistryKeyPermissionCheck.ReadSubTree);
+                PathNornedexRoot = (string)RegKey.GetValue("PathNornedexRoot");
                 if (PathNornedexRoot == null || PathNornedexRoot.Length == 0)
                 {
                     string PathStart = System.Windows.Forms.Application.ExecutablePath;
@@ -995,9 +995,9 @@ namespace JMT
                         FileBatch += "start JMT\\bin\\jmt.exe --start\r\n";
                         FileBatch += "exit\r\n";
                         if (File.Exists(PathNornedexRoot + "WaitRestartJMT.bat")) File.Delete(PathNornedexRoot + "WaitRestartJMT.bat");
-                        StreamWriter SW2 = new StreamWriter(PathNornedexRoot + "WaitRestartJMT.bat");
-                        SW2.Write(FileBatch, FileBatch.Length);
-                        SW2.Close();
+                        StreamWriter SW = new StreamWriter(PathNornedexRoot + "WaitRestartJMT.bat");
+                        SW.Write(FileBatch, FileBatch.Length);
+                        SW.Close();
 
                         Process PrcBatch = new Process();
                         PrcBatch.StartInfo.FileName = PathNornedexRoot + "WaitRestartJMT.bat";
@@ -1175,11 +1175,11 @@ namespace JMT
                 wrGETURL.Method = "POST";
                 wrGETURL.ContentType = "application/x-www-form-urlencoded";
 
-                StreamWriter Dummy = new StreamWriter(wrGETURL.GetRequestStream());
-                Dummy.Close();
+                StreamWriter requestWriter = new StreamWriter(wrGETURL.GetRequestStream());
+                requestWriter.Close();
 
-                HttpWebResponse HWRspns = (HttpWebResponse)wrGETURL.GetResponse();
-                StreamReader GetURLResponse = new StreamReader(HWRspns.GetResponseStream());
+                HttpWebResponse responseGET = (HttpWebResponse)wrGETURL.GetResponse();
+                StreamReader GetURLResponse = new StreamReader(responseGET.GetResponseStream());
                 string Line = GetURLResponse.ReadToEnd();
                 GetURLResponse.Close();
 
@@ -1191,9 +1191,9 @@ namespace JMT
                 HttpWebRequest wrERROR = WebRequest.Create(Page) as HttpWebRequest;
                 wrERROR.Method = "POST";
                 wrERROR.ContentType = "application/x-www-form-urlencoded";
-                StreamWriter Post2 = new StreamWriter(wrERROR.GetRequestStream());
-                Post2.Write(POSTErrorLog);
-                Post2.Close();
+                StreamWriter writer = new StreamWriter(wrERROR.GetRequestStream());
+                writer.Write(POSTErrorLog);
+                writer.Close();
                 HttpWebResponse responseERROR = (HttpWebResponse)wrERROR.GetResponse();
                 StreamReader srERROR = new StreamReader(responseERROR.GetResponseStream());
                 Line = srERROR.ReadToEnd();
@@ -1203,7 +1203,7 @@ namespace JMT
             {
             }
         }
-                public class MessageHelper
+        public class MessageHelper
         {
             public const int WM_USER = 0x400;
             public const int WM_COPYDATA = 0x4a;
