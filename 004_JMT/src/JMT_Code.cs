@@ -996,7 +996,7 @@ namespace JMT
                         FileBatch += "exit\r\n";
                         if (File.Exists(PathNornedexRoot + "WaitRestartJMT.bat")) File.Delete(PathNornedexRoot + "WaitRestartJMT.bat");
                         StreamWriter SW = new StreamWriter(PathNornedexRoot + "WaitRestartJMT.bat");
-                        SW.Write(FileBatch, FileBatch.Length);
+                        SW.Write(FileBatch);
                         SW.Close();
 
                         Process PrcBatch = new Process();
@@ -1310,7 +1310,7 @@ namespace JMT
             public string IniReadValue(string Section, string Key)
             {
                 StringBuilder temp = new StringBuilder(255);
-                int i = GetPrivateProfileString(Section, Key, "", temp, 255, this.path);
+                GetPrivateProfileString(Section, Key, "", temp, 255, this.path);
                 return temp.ToString();
 
             }
