@@ -47,10 +47,10 @@ namespace JMT
         {
             // Get direction to Jamaroot, save to JMT-registry
             string Exepath = Application.ExecutablePath;
-            int Pos1 = Exepath.ToUpper().LastIndexOf(@"\JMT\");
-            if (Pos1 > 0)
+            int Pos = Exepath.ToUpper().LastIndexOf(@"\JMT\");
+            if (Pos > 0)
             {
-                PathNornedexRoot = Exepath.Substring(0, Pos1 + 1);
+                PathNornedexRoot = Exepath.Substring(0, Pos + 1);
                 try
                 {
                     RegistryKey PrefRegSolvetra = Registry.LocalMachine.CreateSubKey("Software\\Solvetra\\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
@@ -86,7 +86,7 @@ namespace JMT
                             startInfo.Arguments = "--Restart";
                         }
                         startInfo.Verb = "runas";
-                        Process p = Process.Start(startInfo);
+                        Process.Start(startInfo);
                     }
                     catch (System.Exception)
                     {
@@ -94,8 +94,7 @@ namespace JMT
 					
                     return;
                 }
-                string s = par;
-                switch (s)
+                switch (par)
                 {
                     case "--Setup":
                         OpenEventLog();
@@ -220,10 +219,10 @@ namespace JMT
                 // This will allow user an option to restart (logon with adminrights, etc..) the Solvetra Server
                 StringBuilder sbPath = new StringBuilder(260);
                 JMTInstall.SHGetSpecialFolderPath(IntPtr.Zero, sbPath, JMTInstall.CSIDL_COMMON_DESKTOPDIRECTORY, false);
-                string NameDesktopresttjmt = sbPath.ToString() + @"\Herstarten Solvetra Server.lnk";
+                string RestartShortcutPath = sbPath.ToString() + @"\Herstarten Solvetra Server.lnk";
                 //Add reference to Com-object "COM Objectbibliotheek voor Windows Scripting Host" (=LateBinding)
-                var shell2 = new IWshRuntimeLibrary.WshShell();
-                IWshRuntimeLibrary.IWshShortcut shortcut = (IWshRuntimeLibrary.IWshShortcut)shell2.CreateShortcut(NameDesktopresttjmt); 
+                var shell = new IWshRuntimeLibrary.WshShell();
+                IWshRuntimeLibrary.IWshShortcut shortcut = (IWshRuntimeLibrary.IWshShortcut)shell.CreateShortcut(RestartShortcutPath); 
                 shortcut.TargetPath = PathNornedexRoot + @"\JMT\Bin\jmt-stst.bat";
                 shortcut.WorkingDirectory = PathNornedexRoot + @"\JMT\Bin\";
                 shortcut.Arguments = "";
@@ -242,11 +241,11 @@ namespace JMT
         // Restart service
         private static void ServiceJMTRestart()
         {
-            ServiceController JMTService = new ServiceController("JMT");
+            ServiceController serviceController = new ServiceController("JMT");
             bool JMTServiceExists = false;
             try
             {
-                string a = JMTService.ServiceName;
+                string serviceName = serviceController.ServiceName;
                 JMTServiceExists = true;
             }
             catch
@@ -257,9 +256,9 @@ namespace JMT
             {
                 try
                 {
-                    if (JMTService.Status.Equals(ServiceControllerStatus.Running))
+                    if (serviceController.Status.Equals(ServiceControllerStatus.Running))
                     {
-                        JMTService.Stop();
+                        serviceController.Stop();
                     }
                 }
                 catch
@@ -271,14 +270,14 @@ namespace JMT
                     for (int i = 0; i < 120; i++)
                     {
                         Thread.Sleep(1000); // wait a second
-                        JMTService = new ServiceController("JMT");
-                        if (JMTService.Status.Equals(ServiceControllerStatus.Stopped))
+                        serviceController = new ServiceController("JMT");
+                        if (serviceController.Status.Equals(ServiceControllerStatus.Stopped))
                         {
                             break;
                         }
                     }
                     Thread.Sleep(1000); // wait a second more...
-                    JMTService.Start();
+                    serviceController.Start();
                 }
                 catch
                 {
@@ -289,16 +288,16 @@ namespace JMT
         // Open or create own, special EventLog
         private static void OpenEventLog()
         {
-            String logName = "JMT-Install";
-            String sourceName = "Application";
+            String sourceName = "JMT-Install";
+            String logName = "Application";
             try
             {
-                if (!EventLog.SourceExists(logName))
+                if (!EventLog.SourceExists(sourceName))
                 {
-                    EventLog.CreateEventSource(logName, sourceName);
+                    EventLog.CreateEventSource(sourceName, logName);
                 }
-                eLog = new EventLog(sourceName);
-                eLog.Source = logName;
+                eLog = new EventLog(logName);
+                eLog.Source = sourceName;
             }
             catch
             {
@@ -317,8 +316,7 @@ namespace JMT
         private static void CreateNornedexShare()
         {
             // Define a share giving full access to SolvetraUser, the share account that AddJMSAsUser sets up
-            string NornedexRoot = PathNornedexRoot;
-            string NornedexPath = NornedexRoot + @"Share";
+            string NornedexPath = PathNornedexRoot + @"Share";
             string shareName = "NornedexShare";
             string description = "Solvetra Share voor import/export";
             try
@@ -451,15 +449,15 @@ namespace JMT
                             group.Dispose();
                         }
                     }
-                    GroupPrincipal group2 = GroupPrincipal.FindByIdentity(pcMachine, "Administrators");
-                    if (group2 != null)
+                    GroupPrincipal adminGroup = GroupPrincipal.FindByIdentity(pcMachine, "Administrators");
+                    if (adminGroup != null)
                     {
-                        if (!group2.Members.Contains(user))
+                        if (!adminGroup.Members.Contains(user))
                         {
-                            group2.Members.Add(user);
-                            group2.Save();
+                            adminGroup.Members.Add(user);
+                            adminGroup.Save();
                         }
-                        group2.Dispose();
+                        adminGroup.Dispose();
                     }
                 
                     // Add SolvetraUser for access to NornedexShare
@@ -589,16 +587,16 @@ namespace JMT
         public override void Install(IDictionary stateSaver)
         {
             // Make sure manual registration of eventlog JMT exists
-            String logName = "JMT-Install";
-            String sourceName = "Application";
+            String sourceName = "JMT-Install";
+            String logName = "Application";
             try
             {
-                if (!EventLog.SourceExists(logName))
+                if (!EventLog.SourceExists(sourceName))
                 {
-                    EventLog.CreateEventSource(logName, sourceName);
+                    EventLog.CreateEventSource(sourceName, logName);
                 }
-                EventLog eLog = new EventLog(sourceName);
-                eLog.Source = logName;
+                EventLog eLog = new EventLog(logName);
+                eLog.Source = sourceName;
             }
             catch
             {
@@ -607,10 +605,10 @@ namespace JMT
             base.Install(stateSaver);
 
             // Start service ...
-            ServiceController JMTService = new ServiceController("JMT");
+            ServiceController serviceController = new ServiceController("JMT");
             try
             {
-                JMTService.Start();
+                serviceController.Start();
                 if (JMTInstall.eLog != null)
                 {
                     JMTInstall.eLog.WriteEntry("JMT is installed & started");
