@@ -102,7 +102,7 @@ namespace JMT
 
         }
 
-        private void groupBox1_Enter(object sender, EventArgs e)
+        private void grpBoxService_Enter(object sender, EventArgs e)
         {
 
         }
@@ -125,12 +125,12 @@ namespace JMT
             // Opens the key with write access under HKLM, creating it if absent. The value must be
             // a string, or the cast throws. Any value other than "1", including a missing one
             // (default "0"), means desktop mode is off.
-            RegistryKey RegKey1 = Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
-            if ((String)RegKey1.GetValue("Mono", "0") == "1")
+            RegistryKey RegKey = Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
+            if ((String)RegKey.GetValue("Mono", "0") == "1")
                 chkMono.Checked = true;
             else
                 chkMono.Checked = false;
-            RegKey1.Close();
+            RegKey.Close();
 
 
 
@@ -143,14 +143,10 @@ namespace JMT
                 btnMonoInstall.Enabled = false;
                 chkMonoRunning.Checked = false;
 
-                // Any process named JMD counts as running. The loop runs at most once and acts as
-                // an if.
-                Process[] processes1 = Process.GetProcessesByName("JMD");
-                int i1 = 0;
-                while (i1 < processes1.Length)
+                // Any process named JMD counts as running.
+                if (Process.GetProcessesByName("JMD").Length > 0)
                 {
                     chkMonoRunning.Checked = true;
-                    break;
                 }
 
 
@@ -185,12 +181,12 @@ namespace JMT
 
                     // Exact, case-sensitive name match. Any failure while listing services is
                     // swallowed, which leaves the service shown as not installed.
-                    foreach (var service1 in ServiceController.GetServices())
+                    foreach (var service in ServiceController.GetServices())
                     {
-                        if (service1.ServiceName == "JMT")
+                        if (service.ServiceName == "JMT")
                         {
                             chkAsService.Checked = true;
-                            if (service1.Status == ServiceControllerStatus.Running)
+                            if (service.Status == ServiceControllerStatus.Running)
                                 chkServiceRunning.Checked = true;
                             break;
                         }
@@ -245,13 +241,13 @@ namespace JMT
                         try
                         {
 
-                            var currentProcess1 = Process.GetCurrentProcess();
+                            var currentProcess = Process.GetCurrentProcess();
                             // This panel is itself a JMT process, so its own Id is skipped. Any
                             // other JMT process, such as one started with --start2, counts as the
                             // logon-mode server running.
-                            foreach (var process1 in Process.GetProcessesByName("JMT"))
+                            foreach (var runningProcess in Process.GetProcessesByName("JMT"))
                             {
-                                if (process1.Id != currentProcess1.Id)
+                                if (runningProcess.Id != currentProcess.Id)
                                 {
                                     chkLogonRunning.Checked = true;
                                     grpBoxMono.Enabled = false;
@@ -321,12 +317,12 @@ namespace JMT
             }
             else
             {
-                StringBuilder path3 = new StringBuilder(260);
-                SHGetSpecialFolderPath(IntPtr.Zero, path3, CSIDL_PROGRAM_FILES, false);
+                StringBuilder programFilesPath = new StringBuilder(260);
+                SHGetSpecialFolderPath(IntPtr.Zero, programFilesPath, CSIDL_PROGRAM_FILES, false);
                 // When JMD is not running, the install button is shown only if the executable is
                 // absent. It sits at the same location as btnJMD and was added earlier, so it lies
                 // on top.
-                if(!File.Exists(path3.ToString() + @"\Solvetra\JMD\JMD.exe"))
+                if(!File.Exists(programFilesPath.ToString() + @"\Solvetra\JMD\JMD.exe"))
                 {
                     btnInstallJMD.Visible = true;
                     btnJMD.Enabled = false;
@@ -384,10 +380,10 @@ namespace JMT
             catch
             {
             }
-            StringBuilder path2 = new StringBuilder(260);
-            SHGetSpecialFolderPath(IntPtr.Zero, path2,
+            StringBuilder desktopPath = new StringBuilder(260);
+            SHGetSpecialFolderPath(IntPtr.Zero, desktopPath,
                 CSIDL_COMMON_DESKTOPDIRECTORY, false);
-            File.Delete(path2.ToString() + @"\Herstarten Solvetra Server.lnk");
+            File.Delete(desktopPath.ToString() + @"\Herstarten Solvetra Server.lnk");
         }
 
         private void btnServiceStart_Click(object sender, EventArgs e)
@@ -454,12 +450,12 @@ namespace JMT
 
             // An open console window is reused, matched by exact title. Only when none exists is
             // jms.exe started.
-            int hWnd2 = MessageHelper.FindWindow(null, "JMS - Solvetra Windows Server");
-            if (hWnd2 > 0)
+            int hWndJMS = MessageHelper.FindWindow(null, "JMS - Solvetra Windows Server");
+            if (hWndJMS > 0)
             {
-                MessageHelper.ShowWindow(hWnd2, 1);
-                MessageHelper.SetForegroundWindow(hWnd2);
-                MessageHelper.ShowWindow(hWnd2, 10);
+                MessageHelper.ShowWindow(hWndJMS, 1);
+                MessageHelper.SetForegroundWindow(hWndJMS);
+                MessageHelper.ShowWindow(hWndJMS, 10);
                 return;
 
             }
@@ -501,7 +497,7 @@ namespace JMT
             Process.Start(si);
         }
 
-        private void groupBox2_Enter(object sender, EventArgs e)
+        private void grpBoxLogon_Enter(object sender, EventArgs e)
         {
 
         }
@@ -515,13 +511,13 @@ namespace JMT
         private void btnMonoInstall_Click(object sender, EventArgs e)
         {
 
-            RegistryKey RegKey1 = Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
-            RegKey1.SetValue("Mono", "1");
-            RegKey1.Close();
-            StringBuilder path2 = new StringBuilder(260);
-            SHGetSpecialFolderPath(IntPtr.Zero, path2,
+            RegistryKey RegKey = Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
+            RegKey.SetValue("Mono", "1");
+            RegKey.Close();
+            StringBuilder desktopPath = new StringBuilder(260);
+            SHGetSpecialFolderPath(IntPtr.Zero, desktopPath,
                 CSIDL_COMMON_DESKTOPDIRECTORY, false);
-            File.Delete(path2.ToString() + @"\Herstarten Solvetra Server.lnk");
+            File.Delete(desktopPath.ToString() + @"\Herstarten Solvetra Server.lnk");
         }
 
         /// <summary>
@@ -529,9 +525,9 @@ namespace JMT
         /// </summary>
         private void btnMonoRemove_Click(object sender, EventArgs e)
         {
-            RegistryKey RegKey1 = Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
-            RegKey1.SetValue("Mono", "0");
-            RegKey1.Close();
+            RegistryKey RegKey = Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS", RegistryKeyPermissionCheck.ReadWriteSubTree);
+            RegKey.SetValue("Mono", "0");
+            RegKey.Close();
         }
 
         /// <summary>
@@ -593,11 +589,11 @@ namespace JMT
             // herstart shortcut maken
 
             // Pad naar de snelkoppeling
-            StringBuilder path2 = new StringBuilder(260);
+            StringBuilder desktopPath = new StringBuilder(260);
             // This part is outside any try, so a failure here propagates out of the click handler.
-            SHGetSpecialFolderPath(IntPtr.Zero, path2,
+            SHGetSpecialFolderPath(IntPtr.Zero, desktopPath,
                 CSIDL_COMMON_DESKTOPDIRECTORY, false);
-            string appLnk = path2.ToString() + @"\Herstarten Solvetra Server.lnk";
+            string appLnk = desktopPath.ToString() + @"\Herstarten Solvetra Server.lnk";
 
             // Maak een nieuwe WshShell-instantie
             WshShell wShell = (WshShell)Activator.CreateInstance(
@@ -661,10 +657,10 @@ namespace JMT
             }
 
             // remove restart-shorcut
-            StringBuilder path2 = new StringBuilder(260);
-            SHGetSpecialFolderPath(IntPtr.Zero, path2,
+            StringBuilder desktopPath = new StringBuilder(260);
+            SHGetSpecialFolderPath(IntPtr.Zero, desktopPath,
                 CSIDL_COMMON_DESKTOPDIRECTORY, false);
-            System.IO.File.Delete(path2.ToString() + @"\Herstarten Solvetra Server.lnk");
+            System.IO.File.Delete(desktopPath.ToString() + @"\Herstarten Solvetra Server.lnk");
 
         }
 
@@ -674,12 +670,12 @@ namespace JMT
         /// </summary>
         private void btnLogonStart_Click(object sender, EventArgs e)
         {
-            Process p2 = new Process();
-            p2.StartInfo.UseShellExecute = true;
-            p2.StartInfo.WorkingDirectory = Environment.CurrentDirectory;
-            p2.StartInfo.FileName = System.Windows.Forms.Application.ExecutablePath;
-            p2.StartInfo.Arguments = "--start2";
-            p2.Start();
+            Process p = new Process();
+            p.StartInfo.UseShellExecute = true;
+            p.StartInfo.WorkingDirectory = Environment.CurrentDirectory;
+            p.StartInfo.FileName = System.Windows.Forms.Application.ExecutablePath;
+            p.StartInfo.Arguments = "--start2";
+            p.Start();
         }
 
         private void btnLogonStop_Click(object sender, EventArgs e)
@@ -707,10 +703,10 @@ namespace JMT
 
         private void btnMonoStart_Click(object sender, EventArgs e)
         {
-            StringBuilder path3 = new StringBuilder(260);
-            SHGetSpecialFolderPath(IntPtr.Zero, path3,
+            StringBuilder programFilesPath = new StringBuilder(260);
+            SHGetSpecialFolderPath(IntPtr.Zero, programFilesPath,
                 CSIDL_PROGRAM_FILES, false);
-            ProcessStartInfo si = new ProcessStartInfo(path3.ToString()+@"\Solvetra\JMD\JMD.exe");
+            ProcessStartInfo si = new ProcessStartInfo(programFilesPath.ToString()+@"\Solvetra\JMD\JMD.exe");
             Process.Start(si);
         }
 
@@ -720,15 +716,12 @@ namespace JMT
         /// </summary>
         private void btnMonoStop_Click(object sender, EventArgs e)
         {
-            Process[] processes = Process.GetProcessesByName("JMD");
-            int i = 0;
-            while(i < processes.Length)
+            if (Process.GetProcessesByName("JMD").Length > 0)
             {
                 int hWnd = MessageHelper.FindWindow("THE_JMD", null);
                 MessageHelper.ShowWindow(hWnd, 1);
                 MessageHelper.SetForegroundWindow(hWnd);
                 MessageHelper.SendMessage(hWnd, WM_CLOSE, 0, 0);
-                return;
             }
 
         }
@@ -748,9 +741,9 @@ namespace JMT
                 return;
             }
 
-            StringBuilder path3 = new StringBuilder(260);
-            SHGetSpecialFolderPath(IntPtr.Zero, path3, CSIDL_PROGRAM_FILES, false);
-            ProcessStartInfo si = new ProcessStartInfo(path3.ToString() + @"\Solvetra\JMD\JMD.exe") {WorkingDirectory = path3.ToString() + @"\Solvetra\JMD\" };
+            StringBuilder programFilesPath = new StringBuilder(260);
+            SHGetSpecialFolderPath(IntPtr.Zero, programFilesPath, CSIDL_PROGRAM_FILES, false);
+            ProcessStartInfo si = new ProcessStartInfo(programFilesPath.ToString() + @"\Solvetra\JMD\JMD.exe") {WorkingDirectory = programFilesPath.ToString() + @"\Solvetra\JMD\" };
             Process.Start(si);
 
         }
@@ -862,7 +855,7 @@ namespace JMT
             this.grpBoxService.TabIndex = 2;
             this.grpBoxService.TabStop = false;
             this.grpBoxService.Text = "JMT as Windows-Service";
-            this.grpBoxService.Enter += new EventHandler(this.groupBox1_Enter);
+            this.grpBoxService.Enter += new EventHandler(this.grpBoxService_Enter);
             // 
             // btnServiceInstall
             // 
@@ -998,7 +991,7 @@ namespace JMT
             this.grpBoxLogon.TabIndex = 15;
             this.grpBoxLogon.TabStop = false;
             this.grpBoxLogon.Text = "JMT OnLogon (Manual Mode)";
-            this.grpBoxLogon.Enter += new EventHandler(this.groupBox2_Enter);
+            this.grpBoxLogon.Enter += new EventHandler(this.grpBoxLogon_Enter);
             // 
             // btnLogonStop
             // 
