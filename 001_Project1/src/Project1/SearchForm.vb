@@ -55,7 +55,7 @@ Friend Class SearchForm
     Dim strOutputFileName As String
 	
 	Private Sub Command1_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Command1.Click
-        dblPai = 3.1415926535897931
+        dblPai = Math.PI
         intMoji_count = 0
         ReDim str_Works(6, 0), str_Works_2(6, 0)
         intFl = 0
@@ -337,10 +337,10 @@ Skip_loop:
                         ' Coordinates are divided by the scale of the label's own group to get
                         ' paper size in mm, which TextBox1 is given in. For example, 5000 at scale
                         ' 100 gives 50.
-                        dblx1 = CDbl(str_Works(1, intCount)) / CDbl(strHs(Val(CStr(CDbl("&h" & str_Works(6, intCount)) + 1))))
-                        dblY1 = CDbl(str_Works(2, intCount)) / CDbl(strHs(Val(CStr(CDbl("&h" & str_Works(6, intCount)) + 1))))
-                        dblX2 = CDbl(str_Works_2(1, intCount_2)) / CDbl(strHs(Val(CStr(CDbl("&h" & str_Works_2(6, intCount_2)) + 1))))
-                        dblY2 = CDbl(str_Works_2(2, intCount_2)) / CDbl(strHs(Val(CStr(CDbl("&h" & str_Works_2(6, intCount_2)) + 1))))
+                        dblx1 = CDbl(str_Works(1, intCount)) / CDbl(strHs(CDbl("&h" & str_Works(6, intCount)) + 1))
+                        dblY1 = CDbl(str_Works(2, intCount)) / CDbl(strHs(CDbl("&h" & str_Works(6, intCount)) + 1))
+                        dblX2 = CDbl(str_Works_2(1, intCount_2)) / CDbl(strHs(CDbl("&h" & str_Works_2(6, intCount_2)) + 1))
+                        dblY2 = CDbl(str_Works_2(2, intCount_2)) / CDbl(strHs(CDbl("&h" & str_Works_2(6, intCount_2)) + 1))
                         dblDistance = Math.Sqrt((dblx1 - dblX2) ^ 2 + (dblY1 - dblY2) ^ 2)
                         ' The lower bound drops a label paired with itself when both search texts
                         ' match the same label.
