@@ -541,7 +541,7 @@ Skip_loop:
         End If
         Try
             intA = FreeFile()
-            ' The line order here must match the reading order in jms_Load: distance, then
+            ' The line order here must match the reading order in SearchForm_Load: distance, then
             ' CheckBox1 to CheckBox3 states as numbers, then the ComboBox2 history.
             FileOpen(intA, strFileName & "jms_2.dat", OpenMode.Output)
             PrintLine(intA, TextBox1.Text)
@@ -567,7 +567,7 @@ Skip_loop:
         Application.Exit()
 	End Sub
 	
-	Private Sub jms_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+	Private Sub SearchForm_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
         Dim intIfile As Integer
         Dim strStr As String
         blnCheckState = True
@@ -682,7 +682,7 @@ Skip_loop:
         str_Works_2(5, UBound(str_Works_2, 2)) = Replace(Mid(str_Works_2(5, UBound(str_Works_2, 2)), 2), ",", "")
     End Sub
 
-    Private Sub jms_FormClosed(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub SearchForm_FormClosed(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles MyBase.FormClosed
         Application.Exit()
     End Sub
 
