@@ -5,10 +5,8 @@ Imports System.Text
 Namespace Project1
 Friend Class SearchForm
 	Inherits System.Windows.Forms.Form
-	Dim strCom_count(10), strCom_count_2(10) As String
+	Dim strCom_count(10) As String
 	Dim intI As Integer ' コンボボックスに使う
-	Dim intC_count, intC_count_2 As Integer ' 文字カウント用
-    Dim blnC_flag, blnC_flag_2 As Boolean
 	Dim strFileName As String
 	Dim dblMotobairitu As Double
 	Dim dblImabairitu As Double
@@ -41,14 +39,10 @@ Friend Class SearchForm
 	Dim wbuff As New StringBuilder
 	Dim dblCut As Double
 	Dim intMoji_count As Integer
-	Dim strMes_end As String
-	Dim intSerch_c As Integer ' 検索された数
-	Dim intSerch_c_2 As Integer ' 検索された数
 	Dim dblKiten_X As Double
 	Dim dblKiten_Y As Double
 	Dim strMoji_Moto(), strMoji_Moto_2() As String
 	Dim strSerach_1 As String
-	Dim strSerach_1_2 As String
     Dim str_Works(6, 0), str_Works_2(6, 0) As String
     Dim intStr_count As Integer
     Dim blnCheckState As Boolean = False
