@@ -11,7 +11,7 @@ Public Class SearchFormTests
         "ch 6000 6000 1 0 ""300"}
 
     <Fact>
-    Public Sub P1_StartFillsTheFormFromBothHistoryFiles()
+    Public Sub StartFillsTheFormFromBothHistoryFiles()
         Dim driver As New FormDriver(Drawing)
         Dim items1 As String() = Nothing, items2 As String() = Nothing
         Dim distance As String = Nothing, states As CheckState() = Nothing
@@ -29,7 +29,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P2_TextSearchWritesRescaledHitsAndSavesTheHistory()
+    Public Sub TextSearchWritesRescaledHitsAndSavesTheHistory()
         Dim driver As New FormDriver(Drawing)
         ' Whole labels only, width-blind: the full-width text finds both ABC labels.
         driver.Run(Sub(form) form.ComboBox1.Text = "ＡＢＣ")
@@ -53,7 +53,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P2_EmptySearchTextIsRefused()
+    Public Sub EmptySearchTextIsRefused()
         Dim driver As New FormDriver(Drawing)
         driver.Run(Sub(form) form.ComboBox1.Text = "")
         Assert.Equal("空白です。", driver.Messages.First())
@@ -62,7 +62,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P3_PairSearchFindsTextTwoNearTextOne()
+    Public Sub PairSearchFindsTextTwoNearTextOne()
         Dim driver As New FormDriver(Drawing)
         driver.Answer = DialogResult.Yes
         driver.Run(Sub(form)
@@ -90,7 +90,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P4_RegularExpressionSearch()
+    Public Sub RegularExpressionSearch()
         Dim driver As New FormDriver(Drawing)
         driver.Run(Sub(form)
                        form.CheckBox8.CheckState = CheckState.Checked
@@ -109,7 +109,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P5_NumericModeFindsMaximumMinimumAndRange()
+    Public Sub NumericModeFindsMaximumMinimumAndRange()
         Dim maximum As New FormDriver(Drawing)
         maximum.Run(Sub(form) form.CheckBox5.CheckState = CheckState.Checked)
         Assert.Equal("12 34 5000 5000" & vbCrLf, maximum.ReadFile("temp.txt"))
@@ -133,7 +133,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P5_RangeWhoseUpperBoundIsNotAboveTheLowerIsRefused()
+    Public Sub RangeWhoseUpperBoundIsNotAboveTheLowerIsRefused()
         Dim driver As New FormDriver(Drawing)
         driver.Run(Sub(form)
                        form.CheckBox5.CheckState = CheckState.Checked
@@ -146,7 +146,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P6_CancelClosesWithoutWriting()
+    Public Sub CancelClosesWithoutWriting()
         Dim driver As New FormDriver(Drawing)
         Dim closed As Boolean = False
         driver.Run(Sub(form) AddHandler form.FormClosed, Sub() closed = True, Function(form) form.Command2)
@@ -156,7 +156,7 @@ Public Class SearchFormTests
     End Sub
 
     <Fact>
-    Public Sub P7_OptionBoxesKeepEachOtherConsistent()
+    Public Sub OptionBoxesKeepEachOtherConsistent()
         Dim driver As New FormDriver(Drawing)
         Dim seen As New List(Of Boolean)
         driver.Run(Sub(form)
