@@ -70,7 +70,7 @@ namespace JMR.Tests
         }
 
         [Fact]
-        public void R1_R2_StartPostsTheHeartbeatAndStoresThePayloadInProg()
+        public void StartPostsTheHeartbeatAndStoresThePayloadInProg()
         {
             string log = Path.Combine(jmr.State, "posts.log");
             Assert.True(Wait.For(() => File.Exists(log)));
@@ -96,7 +96,7 @@ namespace JMR.Tests
         }
 
         [Fact]
-        public void R2_HeartbeatWithoutEventValidationAndThroughTheIniProxyAlone()
+        public void HeartbeatWithoutEventValidationAndThroughTheIniProxyAlone()
         {
             string log = Path.Combine(jmr.State, "posts.log"), novalidation = Path.Combine(jmr.State, "novalidation");
             File.WriteAllText(novalidation, "");
@@ -124,7 +124,7 @@ namespace JMR.Tests
         }
 
         [Fact]
-        public void R2_ServerErrorIsLoggedToJmrErrLog()
+        public void ServerErrorIsLoggedToJmrErrLog()
         {
             string fail = Path.Combine(jmr.State, "fail");
             File.WriteAllText(fail, "");
@@ -156,7 +156,7 @@ namespace JMR.Tests
         }
 
         [Fact]
-        public void R3_JmsUpdateBacksUpIntoLastGoodAndDownloadsTheSetup()
+        public void JmsUpdateBacksUpIntoLastGoodAndDownloadsTheSetup()
         {
             File.WriteAllText(Path.Combine(jmr.Root, "Prog/JMR.cmd"), "JMSUPDATE\r\n");
             string setup = Path.Combine(jmr.Root, "Spool/Temp/setup-jms-exe.exe");
@@ -168,7 +168,7 @@ namespace JMR.Tests
         }
 
         [Fact]
-        public void R5_StopShutsTheServiceDown()
+        public void StopShutsTheServiceDown()
         {
             ServiceManager.Stop(jmr.Service);
             Assert.True((bool)typeof(JMR_Code).GetField("ServerShuttingDown", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null));
