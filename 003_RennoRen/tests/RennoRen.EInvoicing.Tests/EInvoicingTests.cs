@@ -57,7 +57,7 @@ namespace RennoRen.EInvoicing.Tests
         }
 
         [Fact]
-        public void S5_TokenNeedsTheCertificateFile()
+        public void TokenNeedsTheCertificateFile()
         {
             string reply;
             Assert.True(svc.IbanityGetToken(out reply));
@@ -69,7 +69,7 @@ namespace RennoRen.EInvoicing.Tests
         }
 
         [Fact]
-        public void S5_VatAndGlnChecks()
+        public void VatAndGlnChecks()
         {
             string reply;
             Assert.True(svc.IbanityCheckVAT("be0123.456.789", out reply));
@@ -84,7 +84,7 @@ namespace RennoRen.EInvoicing.Tests
         }
 
         [Fact]
-        public void S5_Licence()
+        public void ShowLicence()
         {
             string reply;
             Assert.True(svc.IbanityShowLicence(EInvoicingFixture.Supplier, out reply));
@@ -93,7 +93,7 @@ namespace RennoRen.EInvoicing.Tests
         }
 
         [Fact]
-        public void S5_InvoiceAndCreditNoteUploadWithTheirStatus()
+        public void InvoiceAndCreditNoteUploadWithTheirStatus()
         {
             string reply;
             Assert.True(svc.IbanityUBLUpload(EInvoicingFixture.Supplier, "BE0123456789", "no", "invoice.xml", out reply));
@@ -108,7 +108,7 @@ namespace RennoRen.EInvoicing.Tests
         }
 
         [Fact]
-        public void S5_FailedCheckWritesTheErrFileUnderPathToGeel()
+        public void FailedCheckWritesTheErrFileUnderPathToGeel()
         {
             string geel = StandIn.NewFolder("geel"), reply;
             Assert.False(new SVC(geel).IbanityUBLUpload(EInvoicingFixture.Supplier, "NL123456789B01", "no", "invoice.xml", out reply));
@@ -116,7 +116,7 @@ namespace RennoRen.EInvoicing.Tests
         }
 
         [Fact]
-        public void S6_PeppolPresenceUploadAndStatus()
+        public void PeppolPresenceUploadAndStatus()
         {
             string reply;
             Assert.True(svc.PepPolCheckVAT(EInvoicingFixture.User, EInvoicingFixture.Password, "BE0123.456.789", out reply));

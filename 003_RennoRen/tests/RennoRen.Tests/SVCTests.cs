@@ -57,7 +57,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S1_JsonToXmlAndBack()
+        public void JsonToXmlAndBack()
         {
             string xml = svc.JsonToXml("{\"invoice\":{\"number\":\"42\",\"line\":[\"a\",\"b\"]}}");
             Assert.Equal("<invoice><number>42</number><line>a</line><line>b</line></invoice>", Flat(xml));
@@ -74,7 +74,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S2_WebrequestJsonSendsJsonAndConvertsTheReply()
+        public void WebrequestJsonSendsJsonAndConvertsTheReply()
         {
             using (JsonEndpoint endpoint = new JsonEndpoint())
             {
@@ -98,7 +98,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S2_WebrequestJsonCallsInARowToOneServerEachAnswer()
+        public void WebrequestJsonCallsInARowToOneServerEachAnswer()
         {
             using (JsonEndpoint endpoint = new JsonEndpoint())
             {
@@ -113,7 +113,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S2_WebrequestJsonTriesThreeTimesOn504()
+        public void WebrequestJsonTriesThreeTimesOn504()
         {
             using (JsonEndpoint endpoint = new JsonEndpoint())
             {
@@ -132,7 +132,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S3_FtpUploadDirectoryDownloadDelete()
+        public void FtpUploadDirectoryDownloadDelete()
         {
             string server = "127.0.0.1:" + servers.Ftp.Port;
             string file = Path.Combine(servers.Work, "ftp-up.txt");
@@ -149,7 +149,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S4_SftpUploadDirectoryDownloadDelete()
+        public void SftpUploadDirectoryDownloadDelete()
         {
             const string user = ServersFixture.SftpUser, pw = ServersFixture.SftpPassword;
             string port = servers.Sftp.Port.ToString();
@@ -178,7 +178,7 @@ namespace RennoRen.Tests
         }
 
         [Fact]
-        public void S7_ViesLooksUpRegisteredAndUnknownNumbers()
+        public void ViesLooksUpRegisteredAndUnknownNumbers()
         {
             string name, address;
             // The country prefix is taken off, the dots dropped, and a nine-digit BE number gets its 0.
