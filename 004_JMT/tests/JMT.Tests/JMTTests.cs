@@ -98,7 +98,7 @@ namespace JMT.Tests
         }
 
         [Fact]
-        public void T1_ServiceStartCopiesProgToWorkReadsPostCountAndStops()
+        public void ServiceStartCopiesProgToWorkReadsPostCountAndStops()
         {
             jmt.Prepare(2);
             ServiceBase service = ServiceManager.Start(typeof(JMTService), jmt.Root);
@@ -123,7 +123,7 @@ namespace JMT.Tests
         }
 
         [Fact]
-        public void T1_LoggedEventsReachTheLogPage()
+        public void LoggedEventsReachTheLogPage()
         {
             string state = StandIn.NewFolder("jmt-page");
             StandIn.MakeCertificates(state, "-");
@@ -158,7 +158,7 @@ namespace JMT.Tests
         }
 
         [Fact]
-        public void T3_ManInstallShowsAndSwitchesTheDesktopMode()
+        public void ManInstallShowsAndSwitchesTheDesktopMode()
         {
             Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS").SetValue("Mono", "0");
             Directory.CreateDirectory(jmt.CopyPath);
@@ -190,7 +190,7 @@ namespace JMT.Tests
         }
 
         [Fact]
-        public void T4_ControlPanelInStartModeRunsTheServerUntilItCloses()
+        public void ControlPanelInStartModeRunsTheServerUntilItCloses()
         {
             Registry.LocalMachine.CreateSubKey(@"Software\Solvetra\JMS").SetValue("PathNornedexRoot", jmt.Root);
             jmt.Prepare(3);
