@@ -498,22 +498,22 @@ namespace JMT
 
                     // Find all processes with such title JMS, JMH or JMC and get its windows handle, just to be sure
 
-                    int i1 = MessageHelper.FindWindow(null, null); // first windows handle
+                    int hWnd = MessageHelper.FindWindow(null, null); // first windows handle
 
-                    while (i1 != 0)
+                    while (hWnd != 0)
                     {
-                        if (MessageHelper.GetParent(i1) == 0) 
+                        if (MessageHelper.GetParent(hWnd) == 0) 
                         {
                             try
                             {
 
                                 uint ProcId;
-                                MessageHelper.GetWindowThreadProcessId(i1, out ProcId);
+                                MessageHelper.GetWindowThreadProcessId(hWnd, out ProcId);
 
                                 if (ProcId != Process.GetCurrentProcess().Id)
                                 {
                                     StringBuilder sb = new StringBuilder(256);
-                                    if (MessageHelper.GetWindowText(i1, sb, 256) >= 3)
+                                    if (MessageHelper.GetWindowText(hWnd, sb, 256) >= 3)
                                     {
                                         if (sb[0] == 'J' || sb[0] == 'j')
                                         {
@@ -523,7 +523,7 @@ namespace JMT
                                                 {
                                                     if (sb[2] == 'S' || sb[2] == 's')     // Is the windowname of JMS ?
                                                     {
-                                                        JMShWnd = i1;
+                                                        JMShWnd = hWnd;
                                                         NewHandlesFound = true;
 
                                                         // wait till JMS is running
@@ -576,7 +576,7 @@ namespace JMT
                                                         {
                                                             if (sb[2] == 'H' || sb[2] == 'h') // Is the windowname of JMH ?
                                                             {
-                                                                JMHhWnd[i] = i1;
+                                                                JMHhWnd[i] = hWnd;
                                                                 NewHandlesFound = true;
                                                                 for (j = 1; j <= 4; j++)     // 4 jmc's
                                                                 {
@@ -598,7 +598,7 @@ namespace JMT
                                                                 {
                                                                     if (sb[2] == 'C' || sb[2] == 'c')  // Is the windowname of JMC ?
                                                                     {
-                                                                        JMChWnd[i, j] = i1;
+                                                                        JMChWnd[i, j] = hWnd;
                                                                         NewHandlesFound = true;
                                                                         if (JMHhWnd[i] != 0)
                                                                         {
@@ -627,7 +627,7 @@ namespace JMT
                             {
                             }
                         } // no child window
-                        i1 = MessageHelper.GetWindow(i1, 2 /*GW_HWNDNEXT*/ );
+                        hWnd = MessageHelper.GetWindow(hWnd, 2 /*GW_HWNDNEXT*/ );
                     }
 
                     // See if every process is found, exit later
