@@ -1142,22 +1142,22 @@ namespace JMT
 
             int iStart = s.IndexOf(viewStateNameDelimiter);
             if (iStart < 0) return "";
-            int iEnd = s.IndexOf(valueDelimiter, iStart) + valueDelimiter.Length;
-            int iEnd2 = s.IndexOf("\"", iEnd);
+            int iValueStart = s.IndexOf(valueDelimiter, iStart) + valueDelimiter.Length;
+            int iValueEnd = s.IndexOf("\"", iValueStart);
 
-            return HttpUtility.UrlEncodeUnicode(s.Substring(iEnd, iEnd2 - iEnd));
+            return HttpUtility.UrlEncodeUnicode(s.Substring(iValueStart, iValueEnd - iValueStart));
         }
         private static string ExtractEventValidation(string s)
         {
-            string viewStateNameDelimiter = "__EVENTVALIDATION";
+            string eventValidationNameDelimiter = "__EVENTVALIDATION";
             string valueDelimiter = "value=\"";
 
-            int iStart = s.IndexOf(viewStateNameDelimiter);
+            int iStart = s.IndexOf(eventValidationNameDelimiter);
             if (iStart < 0) return "";
-            int iEnd = s.IndexOf(valueDelimiter, iStart) + valueDelimiter.Length;
-            int iEnd2 = s.IndexOf("\"", iEnd);
+            int iValueStart = s.IndexOf(valueDelimiter, iStart) + valueDelimiter.Length;
+            int iValueEnd = s.IndexOf("\"", iValueStart);
 
-            return HttpUtility.UrlEncodeUnicode(s.Substring(iEnd, iEnd2 - iEnd));
+            return HttpUtility.UrlEncodeUnicode(s.Substring(iValueStart, iValueEnd - iValueStart));
         }
         private static void Nornedex360Log(string ErrorMessage)
         {
