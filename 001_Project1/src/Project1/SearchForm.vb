@@ -505,7 +505,7 @@ Skip_loop:
     End Sub
 
 	Public Sub Save_data()
-		Dim intA, i As Integer
+		Dim intFile, i As Integer
         Dim intMax As Integer
         ' 検索文字列の書き込み
         If ComboBox1.Items.Count - 1 >= 10 Then
@@ -514,10 +514,10 @@ Skip_loop:
             intMax = ComboBox1.Items.Count - 1
         End If
         Try
-            intA = FreeFile()
-            FileOpen(intA, strFileName & "jms.dat", OpenMode.Output)
+            intFile = FreeFile()
+            FileOpen(intFile, strFileName & "jms.dat", OpenMode.Output)
             For i = 0 To intMax
-                PrintLine(intA, ComboBox1.Items.Item(i))
+                PrintLine(intFile, ComboBox1.Items.Item(i))
             Next i
         Catch ex As Exception
             System.Windows.Forms.MessageBox.Show(ex.Message, Me.Text)
@@ -525,7 +525,7 @@ Skip_loop:
                 System.Diagnostics.Debugger.Break()
             End If
         Finally
-            FileClose(intA)
+            FileClose(intFile)
         End Try
         ' オプションの書き込み
         If ComboBox2.Items.Count - 1 >= 10 Then
@@ -534,16 +534,16 @@ Skip_loop:
             intMax = ComboBox2.Items.Count - 1
         End If
         Try
-            intA = FreeFile()
+            intFile = FreeFile()
             ' The line order here must match the reading order in SearchForm_Load: distance, then
             ' CheckBox1 to CheckBox3 states as numbers, then the ComboBox2 history.
-            FileOpen(intA, strFileName & "jms_2.dat", OpenMode.Output)
-            PrintLine(intA, TextBox1.Text)
-            PrintLine(intA, CheckBox1.CheckState)
-            PrintLine(intA, CheckBox2.CheckState)
-            PrintLine(intA, CheckBox3.CheckState)
+            FileOpen(intFile, strFileName & "jms_2.dat", OpenMode.Output)
+            PrintLine(intFile, TextBox1.Text)
+            PrintLine(intFile, CheckBox1.CheckState)
+            PrintLine(intFile, CheckBox2.CheckState)
+            PrintLine(intFile, CheckBox3.CheckState)
             For i = 0 To intMax
-                PrintLine(intA, ComboBox2.Items.Item(i))
+                PrintLine(intFile, ComboBox2.Items.Item(i))
             Next i
         Catch ex As Exception
             System.Windows.Forms.MessageBox.Show(ex.Message, Me.Text)
@@ -551,7 +551,7 @@ Skip_loop:
                 System.Diagnostics.Debugger.Break()
             End If
         Finally
-            FileClose(intA)
+            FileClose(intFile)
         End Try
 
     End Sub
