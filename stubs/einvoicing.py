@@ -182,9 +182,6 @@ class Handler(TunnelHandler):
             return self.answer(200, document)
         self.answer(404, {"detail": "Not found."})
 
-    def log_message(self, *args):
-        pass
-
 
 server = ThreadingHTTPServer(("127.0.0.1", 0), Handler)
 print(server.server_address[1], flush=True)

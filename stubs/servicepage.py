@@ -84,9 +84,6 @@ class Handler(TunnelHandler):
                 body += "FILE=%s[%09d]\r\n%s\n" % (name, len(content), content)
         self.answer(200, body + "OK")
 
-    def log_message(self, *args):
-        pass
-
 
 server = ThreadingHTTPServer(("127.0.0.1", 0), Handler)
 print(server.server_address[1], flush=True)

@@ -1,5 +1,5 @@
 """Shared by the stand-ins that are reached as an HTTP proxy (einvoicing.py, servicepage.py): a request
-handler that answers CONNECT for the hosts of its contexts and then speaks TLS for that host."""
+handler that answers CONNECT for the hosts of its contexts, then speaks TLS for that host, and logs nothing."""
 import socketserver
 import ssl
 from http.server import BaseHTTPRequestHandler
@@ -26,3 +26,6 @@ class TunnelHandler(BaseHTTPRequestHandler):
         self.wfile = socketserver._SocketWriter(self.connection)
         self.host = host
         self.close_connection = False
+
+    def log_message(self, *args):
+        pass
